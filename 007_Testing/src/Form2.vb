@@ -1,0 +1,14 @@
+''' <summary>
+''' Settings window opened modally from the tray menu's Config item.
+''' </summary>
+Public Class Form2
+
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+
+    End Sub
+
+End Class
