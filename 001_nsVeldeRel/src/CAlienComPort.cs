@@ -105,10 +105,10 @@ namespace nsVeldeRel
             set { miCompletionTimeout = value; }
         }
 
-        internal override event CBaseConnectionToReader.ConnectDelegate Connected;
-        internal override event CBaseConnectionToReader.DisconnectDelegate Disconnected;
-        internal override event CBaseConnectionToReader.MessageDelegate MessageReceived;
-        internal override event CBaseConnectionToReader.DataDelegate DataReceived;
+        internal override event ConnectDelegate Connected;
+        internal override event DisconnectDelegate Disconnected;
+        internal override event MessageDelegate MessageReceived;
+        internal override event DataDelegate DataReceived;
 
         internal override void Send(string s)
         {

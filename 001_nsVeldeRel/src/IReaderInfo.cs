@@ -10,11 +10,10 @@ namespace nsVeldeRel
     public interface IReaderInfo
     {
 	    /// <summary>
-	    /// Typed by AlienSS1.ComInterface, so this assembly must reference AlienSS1 for the
-	    /// contract to build.
+	    /// Typed by nsVeldeRel.ComInterface (Serial or TCPIP).
 	    /// </summary>
 	    [DispId(1)]
-	    AlienSS1.ComInterface InterfaceType
+	    ComInterface InterfaceType
 	    {
 		    get;
 		    set;

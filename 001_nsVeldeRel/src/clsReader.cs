@@ -57,7 +57,7 @@ namespace nsVeldeRel
       #region Private Variables
 
       // telnet connection to the reader
-      private TelnetCom.CTelnetCom mTelnetCom;
+      private CTelnetCom mTelnetCom;
 
       // timer running the auto-state control
       private System.Timers.Timer mTimer;
@@ -527,10 +527,10 @@ namespace nsVeldeRel
          {
             // Handlers are detached from the old port object so it stops raising events into this
             // reader.
-            mSerialCom.Connected -= new CAlienComPort.ConnectDelegate(mSerialCom_Connected);
-            mSerialCom.Disconnected -= new CAlienComPort.DisconnectDelegate(mSerialCom_Disconnected);
-            mSerialCom.DataReceived -= new CAlienComPort.DataDelegate(mSerialCom_DataReceived);
-            mSerialCom.MessageReceived -= new CAlienComPort.MessageDelegate(mSerialCom_MessageReceived);
+            mSerialCom.Connected -= new ConnectDelegate(mSerialCom_Connected);
+            mSerialCom.Disconnected -= new DisconnectDelegate(mSerialCom_Disconnected);
+            mSerialCom.DataReceived -= new DataDelegate(mSerialCom_DataReceived);
+            mSerialCom.MessageReceived -= new MessageDelegate(mSerialCom_MessageReceived);
          }
 
          mSerialCom = new CAlienComPort();
@@ -550,10 +550,10 @@ namespace nsVeldeRel
 
          // Handlers are attached last so incoming data is not forwarded before the caller has been
          // told about the connection.
-         mSerialCom.Connected += new CAlienComPort.ConnectDelegate(mSerialCom_Connected);
-         mSerialCom.Disconnected += new CAlienComPort.DisconnectDelegate(mSerialCom_Disconnected);
-         mSerialCom.DataReceived += new CAlienComPort.DataDelegate(mSerialCom_DataReceived);
-         mSerialCom.MessageReceived += new CAlienComPort.MessageDelegate(mSerialCom_MessageReceived);
+         mSerialCom.Connected += new ConnectDelegate(mSerialCom_Connected);
+         mSerialCom.Disconnected += new DisconnectDelegate(mSerialCom_Disconnected);
+         mSerialCom.DataReceived += new DataDelegate(mSerialCom_DataReceived);
+         mSerialCom.MessageReceived += new MessageDelegate(mSerialCom_MessageReceived);
 
 
       }
@@ -601,10 +601,10 @@ namespace nsVeldeRel
             {
                if (mSerialCom != null)
                {
-                  mSerialCom.Connected -= new CAlienComPort.ConnectDelegate(mSerialCom_Connected);
-                  mSerialCom.Disconnected -= new CAlienComPort.DisconnectDelegate(mSerialCom_Disconnected);
-                  mSerialCom.DataReceived -= new CAlienComPort.DataDelegate(mSerialCom_DataReceived);
-                  mSerialCom.MessageReceived -= new CAlienComPort.MessageDelegate(mSerialCom_MessageReceived);
+                  mSerialCom.Connected -= new ConnectDelegate(mSerialCom_Connected);
+                  mSerialCom.Disconnected -= new DisconnectDelegate(mSerialCom_Disconnected);
+                  mSerialCom.DataReceived -= new DataDelegate(mSerialCom_DataReceived);
+                  mSerialCom.MessageReceived -= new MessageDelegate(mSerialCom_MessageReceived);
                }
 
                mSerialCom = new CAlienComPort();
@@ -677,10 +677,10 @@ namespace nsVeldeRel
                      sResult = "Connected";
                      if (Connected != null) Connected();
                      // start the monitor thread after everything is buttoned down
-                     mSerialCom.Connected += new CAlienComPort.ConnectDelegate(mSerialCom_Connected);
-                     mSerialCom.Disconnected += new CAlienComPort.DisconnectDelegate(mSerialCom_Disconnected);
-                     mSerialCom.DataReceived += new CAlienComPort.DataDelegate(mSerialCom_DataReceived);
-                     mSerialCom.MessageReceived += new CAlienComPort.MessageDelegate(mSerialCom_MessageReceived);
+                     mSerialCom.Connected += new ConnectDelegate(mSerialCom_Connected);
+                     mSerialCom.Disconnected += new DisconnectDelegate(mSerialCom_Disconnected);
+                     mSerialCom.DataReceived += new DataDelegate(mSerialCom_DataReceived);
+                     mSerialCom.MessageReceived += new MessageDelegate(mSerialCom_MessageReceived);
                   }
                   else
                   {
@@ -695,15 +695,15 @@ namespace nsVeldeRel
                // telnet com 
                if (mTelnetCom != null)
                {
-                  mTelnetCom.DataReceived -= new TelnetCom.CTelnetCom.DataDelegate(mTelnetCom_DataReceived);
-                  mTelnetCom.MessageReceived -= new TelnetCom.CTelnetCom.MessageDelegate(mTelnetCom_MessageReceived);
-                  mTelnetCom.Disconnected -= new TelnetCom.CTelnetCom.DisconnectDelegate(mTelnetCom_Disconnected);
+                  mTelnetCom.DataReceived -= new DataDelegate(mTelnetCom_DataReceived);
+                  mTelnetCom.MessageReceived -= new MessageDelegate(mTelnetCom_MessageReceived);
+                  mTelnetCom.Disconnected -= new DisconnectDelegate(mTelnetCom_Disconnected);
                   // The old telnet object is detached and disposed before a new one is created, so
                   // only one socket raises events.
                   mTelnetCom.Dispose();
                }
 
-               mTelnetCom = new TelnetCom.CTelnetCom();
+               mTelnetCom = new CTelnetCom();
                mTelnetCom.Open(mReaderInfo.IPAddress, mReaderInfo.TelnetPort);
 
                mbConnected = mTelnetCom.IsConnected;
@@ -716,9 +716,9 @@ namespace nsVeldeRel
                   if (Connected != null)
                      Connected();
                   // after the dust settles, start listening
-                  mTelnetCom.DataReceived += new TelnetCom.CTelnetCom.DataDelegate(mTelnetCom_DataReceived);
-                  mTelnetCom.MessageReceived += new TelnetCom.CTelnetCom.MessageDelegate(mTelnetCom_MessageReceived);
-                  mTelnetCom.Disconnected += new TelnetCom.CTelnetCom.DisconnectDelegate(mTelnetCom_Disconnected);
+                  mTelnetCom.DataReceived += new DataDelegate(mTelnetCom_DataReceived);
+                  mTelnetCom.MessageReceived += new MessageDelegate(mTelnetCom_MessageReceived);
+                  mTelnetCom.Disconnected += new DisconnectDelegate(mTelnetCom_Disconnected);
                }
                else
                {
@@ -772,18 +772,18 @@ namespace nsVeldeRel
             // With a serial interface but no port object this falls into the telnet branch.
             if (mReaderInfo.InterfaceType == ComInterface.enumSerial && mSerialCom != null)
             {
-               mSerialCom.Connected -= new CAlienComPort.ConnectDelegate(mSerialCom_Connected);
-               mSerialCom.Disconnected -= new CAlienComPort.DisconnectDelegate(mSerialCom_Disconnected);
-               mSerialCom.DataReceived -= new CAlienComPort.DataDelegate(mSerialCom_DataReceived);
-               mSerialCom.MessageReceived -= new CAlienComPort.MessageDelegate(mSerialCom_MessageReceived);
+               mSerialCom.Connected -= new ConnectDelegate(mSerialCom_Connected);
+               mSerialCom.Disconnected -= new DisconnectDelegate(mSerialCom_Disconnected);
+               mSerialCom.DataReceived -= new DataDelegate(mSerialCom_DataReceived);
+               mSerialCom.MessageReceived -= new MessageDelegate(mSerialCom_MessageReceived);
 
                mSerialCom.Close();
             }
             else
             {
-               mTelnetCom.DataReceived -= new TelnetCom.CTelnetCom.DataDelegate(mTelnetCom_DataReceived);
-               mTelnetCom.MessageReceived -= new TelnetCom.CTelnetCom.MessageDelegate(mTelnetCom_MessageReceived);
-               mTelnetCom.Disconnected -= new TelnetCom.CTelnetCom.DisconnectDelegate(mTelnetCom_Disconnected);
+               mTelnetCom.DataReceived -= new DataDelegate(mTelnetCom_DataReceived);
+               mTelnetCom.MessageReceived -= new MessageDelegate(mTelnetCom_MessageReceived);
+               mTelnetCom.Disconnected -= new DisconnectDelegate(mTelnetCom_Disconnected);
                // if we are doing a system quit set so that the reader doesn't send us back the message
                mTelnetCom.SilentBye = true;
                mTelnetCom.Close();
