@@ -344,10 +344,11 @@ namespace nsVeldeRel
 		{
 			oNotifyInfo = null;
 			// XML is detected by the root element prefix anywhere in the string. Any text before
-			// it, such as a header line, is cut off before loading.
+			// it, such as a header line, is cut off before loading, and so is the NUL that ends
+			// each message.
 			int xmlStartPos = sNotification.IndexOf("<VeldeRel-");
 			if(xmlStartPos >= 0)
-				return ParseXMLNotification(sNotification.Substring(xmlStartPos), out oNotifyInfo);
+				return ParseXMLNotification(sNotification.Substring(xmlStartPos).TrimEnd('\0'), out oNotifyInfo);
 			return ParseTextNotification(sNotification, out oNotifyInfo);
 		}
 

@@ -704,6 +704,7 @@ namespace nsVeldeRel
                }
 
                mTelnetCom = new CTelnetCom();
+               mTelnetCom.QuitOnFailure = mbQuitOnSocketFailure;
                mTelnetCom.Open(mReaderInfo.IPAddress, mReaderInfo.TelnetPort);
 
                mbConnected = mTelnetCom.IsConnected;

@@ -22,7 +22,7 @@ public class ParseTests
     {
         string s = "#Alien Reader Notification\r\n<VeldeRel-Reader-Notification><ReaderName>Dock2</ReaderName><IPAddress>127.0.0.1</IPAddress>" +
                    "<VeldeRel-Tag-List><Tag><TagID>AAAA</TagID><Antenna>1</Antenna></Tag><Tag><TagID>BBBB</TagID><ReadCount>4</ReadCount></Tag></VeldeRel-Tag-List>" +
-                   "</VeldeRel-Reader-Notification>";
+                   "</VeldeRel-Reader-Notification>\r\n\0";
         NotifyInfo ni;
         Assert.Equal(2, AlienUtils.ParseNotification(s, out ni));
         Assert.Equal("Dock2", ni.ReaderName);
