@@ -126,7 +126,12 @@ Public Class Sequence
                     ElseIf InStr(arrFilters(i), "Delta") > 0 Then
 
                     ElseIf InStr(arrFilters(i), "Smoothen") > 0 Then
+                        pass = dbFilters.SmoothenFilterProcess(strSourceTable, "dtSmoothenTable", IIf(i = arrFilters.Count - 1, True, False))
+                        strSourceTable = "dtSmoothenTable"
 
+                        If pass = False Then
+                            Exit For
+                        End If
                     End If
 
                 Next

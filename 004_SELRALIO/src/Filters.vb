@@ -25,6 +25,7 @@ Public Class Filters
     Dim dtDuplicateTable As New DataTable("dtDuplicateTable")
     Dim dtMaskTable As New DataTable("dtMaskTable")
     Dim dtDeltaTable As New DataTable("dtDeltaTable")
+    Dim dtSmoothenTable As New DataTable("dtSmoothenTable")
 
     Dim DuplicateTimeSpan As Long
     Dim arrDupEvents As New ArrayList
@@ -35,6 +36,7 @@ Public Class Filters
     Dim SmoothenTimespan As Long
     Dim SmoothenReadCycle As Long
     Dim SmoothenOccurance As Long
+    Dim htSmoothenCycles As New Hashtable
 
     Public Sub New()
         CreateDataset()
@@ -69,6 +71,12 @@ Public Class Filters
         dtDeltaTable.Columns.Add("Timestamp", System.Type.GetType("System.DateTime"))
         dtDeltaTable.Columns.Add("Antenna")
         dsFilters.Tables.Add(dtDeltaTable)
+
+        dtSmoothenTable.Columns.Add("ReaderID")
+        dtSmoothenTable.Columns.Add("EventData")
+        dtSmoothenTable.Columns.Add("Timestamp", System.Type.GetType("System.DateTime"))
+        dtSmoothenTable.Columns.Add("Antenna")
+        dsFilters.Tables.Add(dtSmoothenTable)
 
     End Sub
 
@@ -105,8 +113,8 @@ Public Class Filters
         Dim strVal As String
         Try
 
-            m_xmld.Load("fangtooth.xml")
-            m_proplist = m_xmld.SelectNodes("/FangtoothEMS/Logger")
+            m_xmld.Load("SELRALIO.xml")
+            m_proplist = m_xmld.SelectNodes("/SELRALIOEMS/Logger")
             For Each m_propnode In m_proplist
                 If m_propnode.Attributes(0).Value = "FilteredEvents" Then
                     strFilePath = m_propnode.ChildNodes(0).InnerText
@@ -116,7 +124,7 @@ Public Class Filters
                 End If
             Next
             m_proplist = Nothing
-            m_proplist = m_xmld.SelectNodes("/FangtoothEMS/Filter")
+            m_proplist = m_xmld.SelectNodes("/SELRALIOEMS/Filter")
 
             For Each m_propnode In m_proplist
                 If m_propnode.Attributes(0).Value = strFilterID Then
@@ -219,8 +227,8 @@ Public Class Filters
 
         Try
 
-            m_xmld.Load("fangtooth.xml")
-            m_proplist = m_xmld.SelectNodes("/FangtoothEMS/Logger")
+            m_xmld.Load("SELRALIO.xml")
+            m_proplist = m_xmld.SelectNodes("/SELRALIOEMS/Logger")
             For Each m_propnode In m_proplist
                 If m_propnode.Attributes(0).Value = "FilteredEvents" Then
                     strFilePath = m_propnode.ChildNodes(0).InnerText
@@ -230,7 +238,7 @@ Public Class Filters
                 End If
             Next
             m_proplist = Nothing
-            m_proplist = m_xmld.SelectNodes("/FangtoothEMS/Filter")
+            m_proplist = m_xmld.SelectNodes("/SELRALIOEMS/Filter")
             For Each m_propnode In m_proplist
                 If m_propnode.Attributes(0).Value = strFilterID Then
                     For iCount = 0 To m_propnode.ChildNodes.Count - 1
@@ -427,10 +435,10 @@ Public Class Filters
                 objXmlDoc.Save(strFilePath & "\SELRALIO_FilterLog.xml")
                 objXmlNode = Nothing
                 objXmlNodeL = Nothing
+            End If
 
-                If strIPAddress <> "0" And intPort <> 0 Then
-                    TCPIpSend(strReaderId, strEventData, Format(Now, objFormat), strAntenna, strStatus)
-                End If
+            If strIPAddress <> "0" And intPort <> 0 Then
+                TCPIpSend(strReaderId, strEventData, Format(Now, objFormat), strAntenna, strStatus)
             End If
 
         Catch ex As Exception
@@ -443,6 +451,12 @@ Public Class Filters
         Dim PodID As String
         Dim BoolInt As Integer
         Try
+            ' Each read starts from the defaults, so one tag's item or location is never taken
+            ' for the next.
+            resDate = 0
+            tagStatus = 2
+            ItemDesc = Nothing
+            LocName = Nothing
             mCmd1.Parameters.Clear()
             mCmd1.CommandText = "select DevLocID,LocDesc from KaDevMst,KaLocMst where DevLocid=LocID and DevIpAddr=? and DevAntNo Like '%' + ? + '%'"
             mCmd1.Parameters.Add(New OleDb.OleDbParameter("@DevIpAddr", "" & ReaderId))
@@ -596,9 +610,45 @@ Public Class Filters
 
     End Sub
 
-    Public Sub SmoothenFilterProcess(ByVal SourceTable As String, ByVal DestinationTable As String)
+    ''' <summary>
+    ''' Reads fall into read cycles of SmoothenTimespan seconds. A tag passes, at most once a cycle,
+    ''' once it was read in at least SmoothenOccurance of the last SmoothenReadCycle cycles.
+    ''' </summary>
+    Public Function SmoothenFilterProcess(ByVal SourceTable As String, ByVal DestinationTable As String, ByVal bolFinal As Boolean) As Boolean
+        Dim drEventRow As DataRow
+        Dim arrCycles As ArrayList
+        Dim lngCycle As Long
+        Dim bolPassed As Boolean = False
 
-    End Sub
+        For Each drEventRow In dsFilters.Tables(SourceTable).Select()
+            lngCycle = CType(drEventRow(2), DateTime).Ticks \ (TimeSpan.TicksPerSecond * Math.Max(SmoothenTimespan, 1))
+            arrCycles = htSmoothenCycles(drEventRow(1))
+            If arrCycles Is Nothing Then
+                arrCycles = New ArrayList
+                htSmoothenCycles(drEventRow(1)) = arrCycles
+            End If
+            If Not arrCycles.Contains(lngCycle) Then
+                arrCycles.Add(lngCycle)
+                While arrCycles.Count > 0 AndAlso arrCycles(0) <= lngCycle - SmoothenReadCycle
+                    arrCycles.RemoveAt(0)
+                End While
+                If arrCycles.Count >= SmoothenOccurance Then
+                    dsFilters.Tables(DestinationTable).Rows.Add(New [Object]() {drEventRow(0), drEventRow(1), drEventRow(2), drEventRow(3)})
+                    bolPassed = True
+                End If
+            End If
+            dsFilters.Tables(SourceTable).Rows.Remove(drEventRow)
+        Next
+
+        If bolFinal = True Then
+            Dim dtTempSmoothen As DataTable = dsFilters.Tables(DestinationTable).Copy
+            WriteXMLData(dtTempSmoothen)
+            dsFilters.Tables(DestinationTable).Clear()
+        End If
+
+        Return bolPassed
+
+    End Function
 
 #End Region
 

@@ -187,6 +187,8 @@ Public Class Base
 
                 End If
             Next
+            ' Only enabled readers fill SELRALIOReaders, so PollRIED and Shutdown walk that many.
+            intReaderCount = index
 
             Dim logHandle() As Integer
 
@@ -311,6 +313,7 @@ Public Class Base
 
                 ' The raw log entry is written for every read as it arrives, before any filtering.
                 DataLogger("RAW", IPAddress, TagData, umDFormat, AntennaNo)
+                WriteXML(IPAddress, TagData, umDFormat, AntennaNo)
 
             End If
         Catch ex As Exception

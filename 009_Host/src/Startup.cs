@@ -97,6 +97,14 @@ namespace Host
             try
             {
                 this.mnuStart.Enabled = false;
+                // One Base serves every Start: it holds the notification listener from its
+                // construction on, and Initialize guards a second call.
+                if (this.selralio == null)
+                {
+                    this.selralio = new SELRALIO.Base();
+                }
+                this.selralio.Initialize();
+                this.selralioRunning = true;
                 this.systray.Icon = (System.Drawing.Icon)null;
                 this.systray.Icon = new System.Drawing.Icon(Application.StartupPath + "\\gears.ico");
             }
@@ -163,6 +171,11 @@ namespace Host
             try
             {
                 this.mnuStart.Enabled = true;
+                if (this.selralioRunning)
+                {
+                    this.selralio.Shutdown();
+                    this.selralioRunning = false;
+                }
                 this.systray.Icon = (System.Drawing.Icon)null;
                 // A different icon marks the stopped state; gears.ico marks running.
                 this.systray.Icon = new System.Drawing.Icon(Application.StartupPath + "\\filters.ico");
@@ -397,6 +410,8 @@ namespace Host
         private System.Windows.Forms.MenuItem mnuStart;
         private System.Windows.Forms.MenuItem mnuEnd;
         private System.Windows.Forms.MenuItem mnuExit;
+        private SELRALIO.Base selralio;
+        private bool selralioRunning;
         public Startup()
         {
             // Load fires when Application.Run shows the form, so tray setup runs only after every

@@ -88,6 +88,7 @@ class ReaderStandIn
                 {
                     loggedIn = user == User && cmd == Password;
                     reply = loggedIn ? "Welcome " + user + "!" : "Invalid Username and/or Password";
+                    Console.WriteLine("login " + user + ": " + reply);
                     user = null;
                 }
                 else reply = Execute(cmd);
@@ -99,6 +100,7 @@ class ReaderStandIn
         }
         catch (IOException) { }
         s.Close();
+        Console.WriteLine("session closed");
     }
 
     static string Execute(string cmd)
@@ -119,6 +121,7 @@ class ReaderStandIn
                     if (!rest.Contains("=")) return "Error 2: Set needs a value";
                     string name = rest.Substring(0, rest.IndexOf('=')).Trim();
                     Settings[name] = value;
+                    Console.WriteLine("set " + name + " = " + value);
                     return name + " = " + value;
                 case "i": case "info":
                     return string.Join("\r\n", Settings.Select(kv => kv.Key + " = " + kv.Value));
@@ -144,7 +147,7 @@ class ReaderStandIn
                 case "automodetriggernow":
                     return Settings["AutoMode"].Equals("On", StringComparison.OrdinalIgnoreCase) ? "AutoMode triggered." : "Error 3: AutoMode is Off";
                 case "notifynow":
-                    return Notify("NOTIFYNOW") ? "Notification sent." : "Error 4: No NotifyAddress";
+                    return Notify("NOTIFYNOW", Tags) ? "Notification sent." : "Error 4: No NotifyAddress";
                 case "sleep": case "wake":
                     Asleep = verb == "sleep";
                     return "All tags " + (Asleep ? "asleep" : "awake") + ".";
@@ -180,7 +183,7 @@ class ReaderStandIn
     static string TagList()
     {
         if (Settings["TagListFormat"].Equals("XML", StringComparison.OrdinalIgnoreCase))
-            return "<VeldeRel-Tag-List>\r\n" + string.Concat(Tags.Select(t => "<VeldeRel-Tag>" + TagXml(t) + "</VeldeRel-Tag>\r\n")) + "</VeldeRel-Tag-List>";
+            return TagListXml(Tags).TrimEnd();
         return Tags.Count == 0 ? "(No Tags)" : string.Join("\r\n", Tags.Select(TagText));
     }
 
@@ -213,16 +216,17 @@ class ReaderStandIn
                 bool combine = Settings["TagListAntennaCombine"].Equals("On", StringComparison.OrdinalIgnoreCase);
                 Tag t = Tags.FirstOrDefault(x => x.Id == id && (combine || x.Ant == ant));
                 if (t != null) { t.Count++; t.Last = DateTime.Now; t.Ant = ant; continue; }
-                Tags.Add(new Tag { Id = id, Ant = ant });
+                t = new Tag { Id = id, Ant = ant };
+                Tags.Add(t);
                 if (Settings["NotifyMode"].Equals("On", StringComparison.OrdinalIgnoreCase) &&
                     Settings["NotifyTrigger"].IndexOf("Add", StringComparison.OrdinalIgnoreCase) >= 0)
-                    Notify("TAGS ADDED");
+                    Notify("TAGS ADDED", new List<Tag> { t });
             }
         }
     }
 
-    /// <summary>Opens a connection to NotifyAddress (host:port), sends one notification and closes it.</summary>
-    static bool Notify(string reason)
+    /// <summary>Opens a connection to NotifyAddress (host:port), sends one notification of the tags and closes it.</summary>
+    static bool Notify(string reason, List<Tag> tags)
     {
         string address = Settings["NotifyAddress"];
         int colon = address.LastIndexOf(':');
@@ -233,12 +237,12 @@ class ReaderStandIn
         if (s["NotifyFormat"].Equals("XML", StringComparison.OrdinalIgnoreCase))
             msg = "#Alien Reader Notification Message\r\n<VeldeRel-Reader-Notification>\r\n" +
                   string.Concat(head.Select(k => "<" + k + ">" + s[k] + "</" + k + ">\r\n")) +
-                  "<Time>" + Time(DateTime.Now) + "</Time>\r\n<Reason>" + reason + "</Reason>\r\n" + TagListXml() +
+                  "<Time>" + Time(DateTime.Now) + "</Time>\r\n<Reason>" + reason + "</Reason>\r\n" + TagListXml(tags) +
                   "</VeldeRel-Reader-Notification>\r\n\0";
         else
             msg = "#Alien Reader Notification Message\r\n" + string.Concat(head.Select(k => "#" + k + ": " + s[k] + "\r\n")) +
                   "#Time: " + Time(DateTime.Now) + "\r\n#Reason: " + reason + "\r\n" +
-                  string.Concat(Tags.Select(t => TagText(t) + "\r\n")) + "#End of Notification Message\r\n\0";
+                  string.Concat(tags.Select(t => TagText(t) + "\r\n")) + "#End of Notification Message\r\n\0";
         try
         {
             using (var c = new TcpClient(address.Substring(0, colon), int.Parse(address.Substring(colon + 1))))
@@ -256,9 +260,9 @@ class ReaderStandIn
         }
     }
 
-    static string TagListXml()
+    static string TagListXml(List<Tag> tags)
     {
-        return "<VeldeRel-Tag-List>\r\n" + string.Concat(Tags.Select(t => "<VeldeRel-Tag>" + TagXml(t) + "</VeldeRel-Tag>\r\n")) + "</VeldeRel-Tag-List>\r\n";
+        return "<VeldeRel-Tag-List>\r\n" + string.Concat(tags.Select(t => "<VeldeRel-Tag>" + TagXml(t) + "</VeldeRel-Tag>\r\n")) + "</VeldeRel-Tag-List>\r\n";
     }
 
     /// <summary>A UDP datagram every HeartbeatTime seconds to HeartbeatAddress:HeartbeatPort.</summary>

@@ -25,6 +25,16 @@ public sealed class StandIn : IDisposable
     /// <summary>What the stand-in prints after its start line.</summary>
     public readonly System.Collections.Concurrent.BlockingCollection<string> Lines;
 
+    /// <summary>Waits for a line the stand-in prints that holds the text.</summary>
+    public bool WaitFor(string text, int ms = 15000)
+    {
+        string line;
+        var until = DateTime.Now.AddMilliseconds(ms);
+        while (Lines.TryTake(out line, Math.Max(0, (int)(until - DateTime.Now).TotalMilliseconds)))
+            if (line.Contains(text)) return true;
+        return false;
+    }
+
     public void Feed(string tagAndAntenna)
     {
         mProcess.StandardInput.WriteLine(tagAndAntenna);
