@@ -131,9 +131,10 @@ namespace nsVeldeRel
 			//terminate thread
 			try
 			{
-				if ((mSock != null) && (mSock.Connected))
+				if (mSock != null)
 				{
-					mSock.Shutdown(SocketShutdown.Both);
+					if (mSock.Connected)
+						mSock.Shutdown(SocketShutdown.Both);
 					mSock.Close();
 				}
 
@@ -246,7 +247,7 @@ namespace nsVeldeRel
 			{
 				ArrayList alRetVal = null;
 				lock (moPadLock)
-					alRetVal = new ArrayList(malIDs);
+					alRetVal = malIDs;
 				return alRetVal;
 			}
 		}
@@ -310,11 +311,10 @@ namespace nsVeldeRel
 			//kill sockets if still alive etc
 			if(mSock!=null)
 			{
+				// A listening socket is never Connected, so it is closed either way.
 				if (mSock.Connected)
-				{
 					mSock.Shutdown(SocketShutdown.Both);
-					mSock.Close();
-				}
+				mSock.Close();
 
 				mSock = null;			
 			}
@@ -381,11 +381,10 @@ namespace nsVeldeRel
 					//close the listening socket			
 					if(mSock!=null)
 					{
+						// A listening socket is never Connected, so it is closed either way.
 						if (mSock.Connected)
-						{
 							mSock.Shutdown(SocketShutdown.Both);
-							mSock.Close();
-						}
+						mSock.Close();
 
 						mSock = null;			
 					}

@@ -854,9 +854,6 @@ namespace nsVeldeRel
 
         public NotifyInfo() { }
 
-        /// <summary>
-        /// Start and stop trigger lines are not copied and stay null in the new object.
-        /// </summary>
         public NotifyInfo(NotifyInfo ni)
         {
             mReaderName = ni.ReaderName;
@@ -865,6 +862,8 @@ namespace nsVeldeRel
             mCommandPort = ni.CommandPort;
             mTime = ni.Time;
             mReason = ni.Reason;
+            mStartTriggerLines = ni.StartTriggerLines;
+            mStopTriggerLines = ni.StopTriggerLines;
             if (ni.TagList != null)
             {
                 int iLen = ni.TagList.Length;

@@ -38,7 +38,7 @@ class ReaderStandIn
         {
             {"ReaderName", opt.ContainsKey("name") ? opt["name"] : "Reader1"}, {"ReaderType", "Stand-in RFID reader"},
             {"ReaderVersion", "1.0"}, {"ReaderNumber", "1"}, {"IPAddress", "127.0.0.1"}, {"CommandPort", port.ToString()},
-            {"MACAddress", "00:00:00:00:00:01"}, {"Username", User}, {"Password", Password}, {"DHCP", "Off"},
+            {"MACAddress", "00:00:00:00:00:01"}, {"ExternalInput", "0"}, {"Username", User}, {"Password", Password}, {"DHCP", "Off"},
             {"AutoMode", "Off"}, {"AutoStopTimer", "0"}, {"AntennaSequence", "0"}, {"MaxAntenna", "4"}, {"RFAttenuation", "0"},
             {"TagListFormat", "Text"}, {"TagListAntennaCombine", "On"}, {"PersistTime", "-1"},
             {"NotifyMode", "Off"}, {"NotifyAddress", ""}, {"NotifyFormat", "Text"}, {"NotifyTrigger", "Add"},
@@ -233,15 +233,19 @@ class ReaderStandIn
         if (colon <= 0) return false;
         var s = Settings;
         string[] head = { "ReaderName", "ReaderType", "IPAddress", "CommandPort", "MACAddress" };
+        // The trigger lines are the state of the external inputs when the notification goes out.
+        string trigger = s["ExternalInput"];
         string msg;
         if (s["NotifyFormat"].Equals("XML", StringComparison.OrdinalIgnoreCase))
             msg = "#Alien Reader Notification Message\r\n<VeldeRel-Reader-Notification>\r\n" +
                   string.Concat(head.Select(k => "<" + k + ">" + s[k] + "</" + k + ">\r\n")) +
-                  "<Time>" + Time(DateTime.Now) + "</Time>\r\n<Reason>" + reason + "</Reason>\r\n" + TagListXml(tags) +
+                  "<Time>" + Time(DateTime.Now) + "</Time>\r\n<Reason>" + reason + "</Reason>\r\n<StartTriggerLines>" + trigger +
+                  "</StartTriggerLines>\r\n<StopTriggerLines>" + trigger + "</StopTriggerLines>\r\n" + TagListXml(tags) +
                   "</VeldeRel-Reader-Notification>\r\n\0";
         else
             msg = "#Alien Reader Notification Message\r\n" + string.Concat(head.Select(k => "#" + k + ": " + s[k] + "\r\n")) +
-                  "#Time: " + Time(DateTime.Now) + "\r\n#Reason: " + reason + "\r\n" +
+                  "#Time: " + Time(DateTime.Now) + "\r\n#Reason: " + reason + "\r\n#StartTriggerLines: " + trigger +
+                  "\r\n#StopTriggerLines: " + trigger + "\r\n" +
                   string.Concat(tags.Select(t => TagText(t) + "\r\n")) + "#End of Notification Message\r\n\0";
         try
         {
@@ -268,19 +272,25 @@ class ReaderStandIn
     /// <summary>A UDP datagram every HeartbeatTime seconds to HeartbeatAddress:HeartbeatPort.</summary>
     static void Heartbeats()
     {
+        var last = DateTime.MinValue;
         using (var udp = new UdpClient())
             while (true)
             {
-                string msg, host; int port, every;
+                string msg, host; int port;
                 lock (Lock)
                 {
-                    msg = "<VeldeRel-Reader-Heartbeat>" + string.Concat(new[] { "ReaderName", "ReaderType", "IPAddress", "CommandPort", "HeartbeatTime", "MACAddress" }
-                          .Select(k => "<" + k + ">" + Settings[k] + "</" + k + ">")) + "</VeldeRel-Reader-Heartbeat>";
-                    host = Settings["HeartbeatAddress"]; port = int.Parse(Settings["HeartbeatPort"]); every = int.Parse(Settings["HeartbeatTime"]);
+                    if ((DateTime.Now - last).TotalSeconds < int.Parse(Settings["HeartbeatTime"])) msg = null;
+                    else msg = "<VeldeRel-Reader-Heartbeat>" + string.Concat(new[] { "ReaderName", "ReaderType", "IPAddress", "CommandPort", "HeartbeatTime", "MACAddress" }
+                              .Select(k => "<" + k + ">" + Settings[k] + "</" + k + ">")) + "</VeldeRel-Reader-Heartbeat>";
+                    host = Settings["HeartbeatAddress"]; port = int.Parse(Settings["HeartbeatPort"]);
                 }
-                byte[] bytes = Encoding.ASCII.GetBytes(msg);
-                try { udp.Send(bytes, bytes.Length, host, port); } catch (SocketException) { }
-                Thread.Sleep(Math.Max(1, every) * 1000);
+                if (msg != null)
+                {
+                    byte[] bytes = Encoding.ASCII.GetBytes(msg);
+                    try { udp.Send(bytes, bytes.Length, host, port); } catch (SocketException) { }
+                    last = DateTime.Now;
+                }
+                Thread.Sleep(100);
             }
     }
 }

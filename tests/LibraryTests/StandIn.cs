@@ -5,6 +5,9 @@ using System.Net;
 using System.Net.Sockets;
 using System.Threading;
 
+// The tests share the reader library's static state, the current directory and port 23: one at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 /// <summary>Runs the reader stand-in as its own process on a free loopback port.</summary>
 public sealed class StandIn : IDisposable
 {
