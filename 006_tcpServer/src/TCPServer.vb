@@ -36,6 +36,16 @@ Public Class TCPServer
         tcpClient = tcpListener.AcceptTcpClient()
         Call listen()
     End Sub
+    Private Sub butClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butClear.Click
+        ListBox1.Items.Clear()
+    End Sub
+
+    Private Sub butConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butConnect.Click
+        ' Takes the next client on the listener, as Load takes the first.
+        tcpClient = tcpListener.AcceptTcpClient()
+        Call listen()
+    End Sub
+
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         listen()
         System.Console.WriteLine("listen")
