@@ -82,10 +82,7 @@ Public NotInheritable Class StandIn
     Private ReadOnly mProcess As Process
 
     Public Sub New()
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
+        Port = New FreeLoopbackPort().Port
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(Bin, "ReaderStandIn.exe") & """ --port " & Port)
         psi.UseShellExecute = False
         psi.RedirectStandardInput = True
@@ -105,5 +102,16 @@ Public NotInheritable Class StandIn
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not mProcess.HasExited Then mProcess.Kill()
         mProcess.WaitForExit(5000)
+    End Sub
+End Class
+
+''' <summary>A free port on the loopback address.</summary>
+Public Class FreeLoopbackPort
+    Public ReadOnly Port As Integer
+    Public Sub New()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
     End Sub
 End Class
