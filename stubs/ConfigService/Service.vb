@@ -157,9 +157,14 @@ Public Module Service
         Return found
     End Function
 
+    ''' <summary>A Reader's name is its second attribute (after id); any other node's, its first.</summary>
+    Private Function NodeName(ByVal node As XmlElement) As String
+        Return node.Attributes(If(node.Name = "Reader", 1, 0)).Value
+    End Function
+
     Private Function Find(ByVal doc As XmlDocument, ByVal kind As String, ByVal name As String) As XmlElement
         For Each node As XmlElement In doc.SelectNodes("/SELRALIOEMS/" & kind)
-            If node.Attributes(If(kind = "Reader", 1, 0)).Value = name Then Return node
+            If NodeName(node) = name Then Return node
         Next
         Return Nothing
     End Function
@@ -167,7 +172,7 @@ Public Module Service
     Private Function Names(ByVal doc As XmlDocument, ByVal kind As String) As List(Of String)
         Dim result As New List(Of String)
         For Each node As XmlElement In doc.SelectNodes("/SELRALIOEMS/" & kind)
-            result.Add(node.Attributes(If(kind = "Reader", 1, 0)).Value)
+            result.Add(NodeName(node))
         Next
         Return result
     End Function
