@@ -90,11 +90,12 @@ Public Class ToolTests
         Assert.True(ready.WaitOne(10000))
         Dim tray As NotifyIcon = CType(main.DeclaringType.GetField("systray", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), NotifyIcon)
         Assert.True(WaitUntil(Function() tray.Visible))
-        invoker.BeginInvoke(New Action(Sub() tray.ContextMenu.MenuItems(0).PerformClick()))
+        ' The click returns once Form2's modal loop has ended: Exit taken inside that loop ends only it.
+        Dim config As IAsyncResult = invoker.BeginInvoke(New Action(Sub() tray.ContextMenu.MenuItems(0).PerformClick()))
         Assert.True(WaitUntil(Function() Application.OpenForms.OfType(Of Testing.Form2).Any()))
-        Dim config As Form = Application.OpenForms.OfType(Of Testing.Form2).First()
-        config.BeginInvoke(New Action(Sub() config.Close()))
-        Assert.True(WaitUntil(Function() Not Application.OpenForms.OfType(Of Testing.Form2).Any()))
+        Dim form2 As Form = Application.OpenForms.OfType(Of Testing.Form2).First()
+        form2.BeginInvoke(New Action(Sub() form2.Close()))
+        Assert.True(config.AsyncWaitHandle.WaitOne(10000))
         invoker.BeginInvoke(New Action(Sub() tray.ContextMenu.MenuItems(1).PerformClick()))
         Assert.True(ui.WaitOne(10000))
     End Sub
