@@ -200,28 +200,41 @@ class ReaderStandIn
                "</LastSeenTime><Antenna>" + t.Ant + "</Antenna><ReadCount>" + t.Count + "</ReadCount>";
     }
 
-    /// <summary>Each input line is one read: the tag's ID, then the antenna number.</summary>
+    /// <summary>
+    /// Each input line is one read: the tag's ID, then the antenna number. A read cycle lasts
+    /// AutoStopTimer ms from its first read; the tags it adds go out in one notification at its end.
+    /// </summary>
     static void Feed(TextReader input)
     {
-        string line;
-        while ((line = input.ReadLine()) != null)
+        var reads = new System.Collections.Concurrent.BlockingCollection<string>();
+        Start(() => { string l; while ((l = input.ReadLine()) != null) reads.Add(l); reads.CompleteAdding(); });
+        foreach (string first in reads.GetConsumingEnumerable())
         {
-            line = line.Trim();
-            if (line.Length == 0) continue;
-            int sp = line.LastIndexOf(' ');
-            int ant = 0;
-            string id = sp > 0 && int.TryParse(line.Substring(sp + 1), out ant) ? line.Substring(0, sp) : line;
-            lock (Lock)
+            var added = new List<Tag>();
+            DateTime end;
+            lock (Lock) end = DateTime.Now.AddMilliseconds(Math.Max(0, int.Parse(Settings["AutoStopTimer"])));
+            string line = first;
+            do
             {
-                bool combine = Settings["TagListAntennaCombine"].Equals("On", StringComparison.OrdinalIgnoreCase);
-                Tag t = Tags.FirstOrDefault(x => x.Id == id && (combine || x.Ant == ant));
-                if (t != null) { t.Count++; t.Last = DateTime.Now; t.Ant = ant; continue; }
-                t = new Tag { Id = id, Ant = ant };
-                Tags.Add(t);
-                if (Settings["NotifyMode"].Equals("On", StringComparison.OrdinalIgnoreCase) &&
+                line = line.Trim();
+                if (line.Length == 0) continue;
+                int sp = line.LastIndexOf(' ');
+                int ant = 0;
+                string id = sp > 0 && int.TryParse(line.Substring(sp + 1), out ant) ? line.Substring(0, sp) : line;
+                lock (Lock)
+                {
+                    bool combine = Settings["TagListAntennaCombine"].Equals("On", StringComparison.OrdinalIgnoreCase);
+                    Tag t = Tags.FirstOrDefault(x => x.Id == id && (combine || x.Ant == ant));
+                    if (t != null) { t.Count++; t.Last = DateTime.Now; t.Ant = ant; continue; }
+                    t = new Tag { Id = id, Ant = ant };
+                    Tags.Add(t);
+                    added.Add(t);
+                }
+            } while (reads.TryTake(out line, Math.Max(0, (int)(end - DateTime.Now).TotalMilliseconds)));
+            lock (Lock)
+                if (added.Count > 0 && Settings["NotifyMode"].Equals("On", StringComparison.OrdinalIgnoreCase) &&
                     Settings["NotifyTrigger"].IndexOf("Add", StringComparison.OrdinalIgnoreCase) >= 0)
-                    Notify("TAGS ADDED", new List<Tag> { t });
-            }
+                    Notify("TAGS ADDED", added);
         }
     }
 
