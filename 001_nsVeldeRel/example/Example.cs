@@ -28,6 +28,7 @@ class Example
         if (!reader.Login(args.Length > 2 ? args[2] : "alien", args.Length > 3 ? args[3] : "password"))
         {
             Console.WriteLine("Login failed");
+            reader.Disconnect();
             return 1;
         }
         Console.WriteLine("Reader name: " + reader.ReaderName);

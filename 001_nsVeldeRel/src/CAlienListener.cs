@@ -184,7 +184,7 @@ namespace nsVeldeRel
 		{
 			get
 			{
-				return new ArrayList(maIPAddresses);
+				return maIPAddresses == null ? null : new ArrayList(maIPAddresses);
 			}
 		}
 

@@ -77,6 +77,16 @@ public class ServerTests
     }
 
     [Fact]
+    public void ServerBoundToOneAddressHasNoAddressList()
+    {
+        var server = new CAlienServer(StandIn.FreePort(), "127.0.0.1");
+        string[] all;
+        Assert.Equal(0, server.GetAllIPAddressesStrings(out all));
+        Assert.Null(all);
+        Assert.Null(server.IPAddresses);
+    }
+
+    [Fact]
     public void StateMonitoringReportsTheReadersInfo()
     {
         using (var standIn = new StandIn())
