@@ -89,52 +89,56 @@ Public Class Sequence
             ' the loop.
             While 1
 
-                drDataRows = dsSequence.Tables("dtPreProcess").Select
+                SyncLock dbFilters
+                    SyncLock dsSequence
+                        drDataRows = dsSequence.Tables("dtPreProcess").Select
 
-                dbFilters.AddDataEvents(drDataRows)
+                        dbFilters.AddDataEvents(drDataRows)
 
-                For Each drDataRow In drDataRows
-                    ' Select returns a snapshot array, so removing those rows here is safe, and
-                    ' rows queued after the Select stay in the table for the next pass.
-                    dsSequence.Tables("dtPreProcess").Rows.Remove(drDataRow)
-                Next
+                        For Each drDataRow In drDataRows
+                            ' Select returns a snapshot array, so removing those rows here is safe, and
+                            ' rows queued after the Select stay in the table for the next pass.
+                            dsSequence.Tables("dtPreProcess").Rows.Remove(drDataRow)
+                        Next
+                    End SyncLock
 
-                'We only pass the new data rows to the first filter
-                strSourceTable = "dtTempTable"
-                pass = False
+                    'We only pass the new data rows to the first filter
+                    strSourceTable = "dtTempTable"
+                    pass = False
 
-                'Next filter
-                For i = 0 To arrFilters.Count - 1
+                    'Next filter
+                    For i = 0 To arrFilters.Count - 1
 
-                    If InStr(arrFilters(i), "Duplicate") > 0 Then
-                        ' True only when this is the last filter in the chain.
-                        pass = dbFilters.DuplicateFilterProcess(strSourceTable, IIf(i = arrFilters.Count - 1, True, False))
-                        ' Each filter reads the previous filter's output table, so the XML child
-                        ' order sets the chain order.
-                        strSourceTable = "dtDuplicateTable"
+                        If InStr(arrFilters(i), "Duplicate") > 0 Then
+                            ' True only when this is the last filter in the chain.
+                            pass = dbFilters.DuplicateFilterProcess(strSourceTable, IIf(i = arrFilters.Count - 1, True, False))
+                            ' Each filter reads the previous filter's output table, so the XML child
+                            ' order sets the chain order.
+                            strSourceTable = "dtDuplicateTable"
 
-                        If pass = False Then
-                            Exit For
+                            If pass = False Then
+                                Exit For
+                            End If
+                        ElseIf InStr(arrFilters(i), "Mask") > 0 Then
+                            pass = dbFilters.MaskFilterProcess(strSourceTable, IIf(i = arrFilters.Count - 1, True, False))
+                            strSourceTable = "dtMaskTable"
+
+                            If pass = False Then
+                                Exit For
+                            End If
+                        ElseIf InStr(arrFilters(i), "Delta") > 0 Then
+
+                        ElseIf InStr(arrFilters(i), "Smoothen") > 0 Then
+                            pass = dbFilters.SmoothenFilterProcess(strSourceTable, "dtSmoothenTable", IIf(i = arrFilters.Count - 1, True, False))
+                            strSourceTable = "dtSmoothenTable"
+
+                            If pass = False Then
+                                Exit For
+                            End If
                         End If
-                    ElseIf InStr(arrFilters(i), "Mask") > 0 Then
-                        pass = dbFilters.MaskFilterProcess(strSourceTable, IIf(i = arrFilters.Count - 1, True, False))
-                        strSourceTable = "dtMaskTable"
 
-                        If pass = False Then
-                            Exit For
-                        End If
-                    ElseIf InStr(arrFilters(i), "Delta") > 0 Then
-
-                    ElseIf InStr(arrFilters(i), "Smoothen") > 0 Then
-                        pass = dbFilters.SmoothenFilterProcess(strSourceTable, "dtSmoothenTable", IIf(i = arrFilters.Count - 1, True, False))
-                        strSourceTable = "dtSmoothenTable"
-
-                        If pass = False Then
-                            Exit For
-                        End If
-                    End If
-
-                Next
+                    Next
+                End SyncLock
 
                 Thread.Sleep(50)
             End While
@@ -153,7 +157,9 @@ Public Class Sequence
             dtPreProcess.NewRow()
             ' Only the first four fields are copied, by position, matching the column order set in
             ' New.
-            dtPreProcess.Rows.Add(New Object() {drReaderEvent(0), drReaderEvent(1), drReaderEvent(2), drReaderEvent(3)})
+            SyncLock dsSequence
+                dtPreProcess.Rows.Add(New Object() {drReaderEvent(0), drReaderEvent(1), drReaderEvent(2), drReaderEvent(3)})
+            End SyncLock
 
             intIndex += 1
         Next

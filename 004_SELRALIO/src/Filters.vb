@@ -339,18 +339,20 @@ Public Class Filters
         Dim drTempRow, drDeltaRow As DataRow
 
         Do
-            ' adding events that are yet to be filtered into deltatable
-            drTempRows = dsFilters.Tables(strDeltaSourceTable).Select()
-            AddDeltaEvents(drTempRows)
+            SyncLock Me
+                ' adding events that are yet to be filtered into deltatable
+                drTempRows = dsFilters.Tables(strDeltaSourceTable).Select()
+                AddDeltaEvents(drTempRows)
 
-            ' adding events from deltatable after newly added events into deltatable, so as not to check for newly added events
-            drDeltaRows = dsFilters.Tables("dtDeltaTable").Select()
-            For Each drDeltaRow In drDeltaRows
-                If DateDiff(DateInterval.Second, CType(drDeltaRow(2), DateTime), Now) > DeltaTimeOut Then
-                    WriteXML(drDeltaRow, "OUT")
-                    dsFilters.Tables("dtDeltaTable").Rows.Remove(drDeltaRow)
-                End If
-            Next
+                ' adding events from deltatable after newly added events into deltatable, so as not to check for newly added events
+                drDeltaRows = dsFilters.Tables("dtDeltaTable").Select()
+                For Each drDeltaRow In drDeltaRows
+                    If DateDiff(DateInterval.Second, CType(drDeltaRow(2), DateTime), Now) > DeltaTimeOut Then
+                        WriteXML(drDeltaRow, "OUT")
+                        dsFilters.Tables("dtDeltaTable").Rows.Remove(drDeltaRow)
+                    End If
+                Next
+            End SyncLock
 
             System.Threading.Thread.Sleep(50)
 

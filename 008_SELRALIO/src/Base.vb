@@ -236,21 +236,23 @@ Public Class Base
             ' ThreadAbortException and is printed.
             Do While 1 <> 0
                 For i = 0 To intReaderCount - 1
+                    SyncLock dsEvents
 
-                    If ReaderType.ToUpper = "SERIAL" Then
-                        drFiltered = dsEvents.Tables("dtEvents").Select("ReaderID=" & i)
-                    ElseIf ReaderType.ToUpper = "TCP" Then
-                        drFiltered = dsEvents.Tables("dtEvents").Select("ReaderID='" & SELRALIOReaders(i).IPAddress & "'")
-                    End If
+                        If ReaderType.ToUpper = "SERIAL" Then
+                            drFiltered = dsEvents.Tables("dtEvents").Select("ReaderID=" & i)
+                        ElseIf ReaderType.ToUpper = "TCP" Then
+                            drFiltered = dsEvents.Tables("dtEvents").Select("ReaderID='" & SELRALIOReaders(i).IPAddress & "'")
+                        End If
 
-                    If drFiltered.Length > 0 Then
-                        SELRALIOReaders(i).FilterSequence.StartThread(drFiltered)
-                        For Each drFound In drFiltered
-                            dsEvents.Tables("dtEvents").Rows.Remove(drFound)
+                        If drFiltered.Length > 0 Then
+                            SELRALIOReaders(i).FilterSequence.StartThread(drFiltered)
+                            For Each drFound In drFiltered
+                                dsEvents.Tables("dtEvents").Rows.Remove(drFound)
 
-                        Next
+                            Next
 
-                    End If
+                        End If
+                    End SyncLock
 
                 Next
 
@@ -309,7 +311,9 @@ Public Class Base
             If IPAddress <> "" And TagData <> "" Then
                 Console.WriteLine("ParseTCPData IPAddress : " & IPAddress & " " & TagData)
 
-                dsEvents.Tables("dtEvents").Rows.Add(New Object() {IPAddress, TagData, umDFormat, AntennaNo})
+                SyncLock dsEvents
+                    dsEvents.Tables("dtEvents").Rows.Add(New Object() {IPAddress, TagData, umDFormat, AntennaNo})
+                End SyncLock
 
                 ' The raw log entry is written for every read as it arrives, before any filtering.
                 DataLogger("RAW", IPAddress, TagData, umDFormat, AntennaNo)

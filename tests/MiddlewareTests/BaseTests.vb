@@ -20,4 +20,26 @@ Public Class BaseTests
             middleware.Shutdown()
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EveryReadPassesMaskAndDeltaWhileTheirThreadsRun()
+        Using standIn As New StandIn()
+            UseConfig(
+                "<Reader id=""1"" name=""Dock"" type=""TCP"" enabled=""True""><Setting name=""IP"">127.0.0.1</Setting><Setting name=""IPPort"">" & standIn.Port & "</Setting>" &
+                "<Setting name=""NotifyAddress"">127.0.0.1</Setting><Setting name=""NotifyPort"">23</Setting><Setting name=""AntennaSequence"">0</Setting>" &
+                "<Setting name=""Attenuation"">0</Setting><Setting name=""AutoStopTimer"">0</Setting><Setting name=""Output"">Seq</Setting></Reader>" &
+                "<Sequence name=""Seq""><Filter>Mask1</Filter><Filter>Delta1</Filter></Sequence><Filter name=""Mask1""><Setting name=""Mask"">E2</Setting></Filter>" &
+                "<Filter name=""Delta1""><Setting name=""TimeOut"">300</Setting></Filter>")
+            ClearTables()
+            Dim middleware As New SELRALIO.Base
+            middleware.Initialize()
+            ' Reads arrive on this thread, as on a listener's, while the middleware's threads take them on.
+            For n As Integer = 1 To 400
+                middleware.ParseTCPData("E2" & n.ToString("0000"), "127.0.0.1", "0")
+            Next
+            WaitUntil(Function() Sql("select count(*) from katagtrn")(0) = "400", 30)
+            middleware.Shutdown()
+            Assert.Equal({"400"}, Sql("select count(distinct TagID) from katagtrn"))
+        End Using
+    End Sub
 End Class
