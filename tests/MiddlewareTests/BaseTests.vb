@@ -1,4 +1,7 @@
 Public Class BaseTests
+    ' Like Host, the process keeps one middleware: it listens on port 23 from its creation on.
+    Private Shared ReadOnly middleware As New SELRALIO.Base
+
     <Fact>
     Public Sub NotificationIsLoggedAndFilteredPastADisabledReader()
         Using standIn As New StandIn()
@@ -10,7 +13,6 @@ Public Class BaseTests
                 "<Sequence name=""Seq""><Filter>Mask1</Filter></Sequence><Filter name=""Mask1""><Setting name=""Mask"">E2</Setting></Filter>")
             ClearTables()
             Sql("insert into KaLocMst values (3, 'Gate')", "insert into KaDevMst values ('127.0.0.1', '0,1', 3)")
-            Dim middleware As New SELRALIO.Base
             middleware.Initialize()
             standIn.Feed("E200 0042 1")
             Assert.True(WaitUntil(Function() Sql("select TagLocid from katagtrn").Count > 0))
@@ -31,7 +33,6 @@ Public Class BaseTests
                 "<Sequence name=""Seq""><Filter>Mask1</Filter><Filter>Delta1</Filter></Sequence><Filter name=""Mask1""><Setting name=""Mask"">E2</Setting></Filter>" &
                 "<Filter name=""Delta1""><Setting name=""TimeOut"">300</Setting></Filter>")
             ClearTables()
-            Dim middleware As New SELRALIO.Base
             middleware.Initialize()
             ' Reads arrive on this thread, as on a listener's, while the middleware's threads take them on.
             For n As Integer = 1 To 400
