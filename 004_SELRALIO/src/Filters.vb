@@ -396,48 +396,51 @@ Public Class Filters
             strAntenna = drDeltaRow(3)
 
             objFormat = DateFormat.ShortDatePattern & " HH:mm:ss"
-            If System.IO.File.Exists(strFilePath & "\SELRALIO_FilterLog.xml") = False Then
-                Console.WriteLine("xml first create and write")
-                Dim objXmlWriter As New System.Xml.XmlTextWriter(strFilePath & "\SELRALIO_FilterLog.xml", Nothing)
-                With objXmlWriter
-                    .Indentation = 4
-                    .IndentChar = ChrW(32)
-                    .Formatting = CType(.Indentation, System.Xml.Formatting)
-                    .WriteStartDocument()
-                    .WriteStartElement("FilteredLog")
-                    .WriteStartElement("Data")
-                    .WriteElementString("ReaderID", strReaderId)
-                    .WriteElementString("EventData", strEventData)
-                    .WriteElementString("Status", strStatus)
-                    .WriteElementString("Timestamp", Format(Now, objFormat))
-                    .WriteElementString("Antenna", strAntenna)
-                    .WriteEndElement()
-                    .WriteEndElement()
-                    .WriteEndDocument()
-                End With
-                objXmlWriter.Flush()
-                objXmlWriter.Close()
-            Else
-                Dim objXmlDoc As New System.Xml.XmlDocument
-                Dim objXmlNodeL As System.Xml.XmlNodeList
-                Dim objXmlNode As System.Xml.XmlNode
-                Dim FrgList As System.Xml.XmlDocumentFragment
-                objXmlDoc.Load(strFilePath & "\SELRALIO_FilterLog.xml")
-                objXmlNodeL = objXmlDoc.GetElementsByTagName("FilteredLog")
-                objXmlNode = objXmlNodeL.Item(0)
-                FrgList = objXmlDoc.CreateDocumentFragment()
-                FrgList.InnerXml = _
-                "<Data><ReaderID>" & strReaderId & _
-                "</ReaderID><EventData>" & strEventData & _
-                "</EventData><Status>" & strStatus & _
-                "</Status><Timestamp>" & Format(Now, objFormat) & _
-                "</Timestamp><Antenna>" & strAntenna & "</Antenna></Data>"
-                objXmlNode.AppendChild(FrgList)
-                FrgList = Nothing
-                objXmlDoc.Save(strFilePath & "\SELRALIO_FilterLog.xml")
-                objXmlNode = Nothing
-                objXmlNodeL = Nothing
-            End If
+            ' Each reader's sequence has its own Filters and Delta thread, and all of them write this one file.
+            SyncLock GetType(Filters)
+                If System.IO.File.Exists(strFilePath & "\SELRALIO_FilterLog.xml") = False Then
+                    Console.WriteLine("xml first create and write")
+                    Dim objXmlWriter As New System.Xml.XmlTextWriter(strFilePath & "\SELRALIO_FilterLog.xml", Nothing)
+                    With objXmlWriter
+                        .Indentation = 4
+                        .IndentChar = ChrW(32)
+                        .Formatting = CType(.Indentation, System.Xml.Formatting)
+                        .WriteStartDocument()
+                        .WriteStartElement("FilteredLog")
+                        .WriteStartElement("Data")
+                        .WriteElementString("ReaderID", strReaderId)
+                        .WriteElementString("EventData", strEventData)
+                        .WriteElementString("Status", strStatus)
+                        .WriteElementString("Timestamp", Format(Now, objFormat))
+                        .WriteElementString("Antenna", strAntenna)
+                        .WriteEndElement()
+                        .WriteEndElement()
+                        .WriteEndDocument()
+                    End With
+                    objXmlWriter.Flush()
+                    objXmlWriter.Close()
+                Else
+                    Dim objXmlDoc As New System.Xml.XmlDocument
+                    Dim objXmlNodeL As System.Xml.XmlNodeList
+                    Dim objXmlNode As System.Xml.XmlNode
+                    Dim FrgList As System.Xml.XmlDocumentFragment
+                    objXmlDoc.Load(strFilePath & "\SELRALIO_FilterLog.xml")
+                    objXmlNodeL = objXmlDoc.GetElementsByTagName("FilteredLog")
+                    objXmlNode = objXmlNodeL.Item(0)
+                    FrgList = objXmlDoc.CreateDocumentFragment()
+                    FrgList.InnerXml = _
+                    "<Data><ReaderID>" & strReaderId & _
+                    "</ReaderID><EventData>" & strEventData & _
+                    "</EventData><Status>" & strStatus & _
+                    "</Status><Timestamp>" & Format(Now, objFormat) & _
+                    "</Timestamp><Antenna>" & strAntenna & "</Antenna></Data>"
+                    objXmlNode.AppendChild(FrgList)
+                    FrgList = Nothing
+                    objXmlDoc.Save(strFilePath & "\SELRALIO_FilterLog.xml")
+                    objXmlNode = Nothing
+                    objXmlNodeL = Nothing
+                End If
+            End SyncLock
 
             If strIPAddress <> "0" And intPort <> 0 Then
                 TCPIpSend(strReaderId, strEventData, Format(Now, objFormat), strAntenna, strStatus)

@@ -278,11 +278,15 @@ Public Class Base
             lngPos = Data.IndexOf("Alien")
             If lngPos > 0 Then
                 Data = Data.Substring(lngPos - 1)
-                alienParseUtils.ParseNotification(Data, alienNotify)
-                For i = 0 To alienNotify.TagList.Length - 1
+                ' The listener hands each notification on its own thread: one at a time parses into
+                ' alienNotify and writes the raw log.
+                SyncLock alienParseUtils
+                    alienParseUtils.ParseNotification(Data, alienNotify)
+                    For i = 0 To alienNotify.TagList.Length - 1
 
-                    ParseTCPData(alienNotify.TagList(i).TagID, alienNotify.IPAddress, CStr(alienNotify.TagList(i).Antenna))
-                Next
+                        ParseTCPData(alienNotify.TagList(i).TagID, alienNotify.IPAddress, CStr(alienNotify.TagList(i).Antenna))
+                    Next
+                End SyncLock
 
             End If
 
