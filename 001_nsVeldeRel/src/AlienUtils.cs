@@ -253,11 +253,9 @@ namespace nsVeldeRel
 								{
 									string key = child.Name;
 									System.Xml.XmlNode node1 = child.FirstChild;
-									// FirstChild of an element child is assumed to exist. An empty
-									// element such as <TagID/> has no first child, and this line
-									// then throws NullReferenceException, which becomes the
-									// wrapped exception.
-									if(node1.NodeType == System.Xml.XmlNodeType.Text)
+									// An empty element such as <TagData/> has no first child and
+									// leaves that field at its default.
+									if(node1 != null && node1.NodeType == System.Xml.XmlNodeType.Text)
 									{
 										string val = node1.Value;
 
@@ -520,12 +518,11 @@ namespace nsVeldeRel
 			{
 
 				oNotifyInfo = new NotifyInfo();
-				// The loop stops at the first non-element child, such as a comment. Elements after
-				// it are not read.
-				for(System.Xml.XmlNode n = node.FirstChild; n != null && n.NodeType == System.Xml.XmlNodeType.Element; n = n.NextSibling)
+				// Children that are not elements, such as comments, are skipped.
+				for(System.Xml.XmlNode n = node.FirstChild; n != null; n = n.NextSibling)
 				{
 					string sKey = n.Name;									// key we are looking for, e.g. <someKey>someValue</someKey>
-					if(n.HasChildNodes)
+					if(n.NodeType == System.Xml.XmlNodeType.Element && n.HasChildNodes)
 					{
 						System.Xml.XmlNode node2 = n.FirstChild;
 						// This takes the value of the first child node. For the tag-list element
@@ -596,8 +593,8 @@ namespace nsVeldeRel
 													string key = cRoute.Name;
 													System.Xml.XmlNode textNode = cRoute.FirstChild;
 													// As in ParseXMLTagList, an empty child element has
-													// no first child, and this line then throws.
-													if(textNode.NodeType == System.Xml.XmlNodeType.Text)
+													// no first child and is skipped.
+													if(textNode != null && textNode.NodeType == System.Xml.XmlNodeType.Text)
 													{
 														string val = textNode.Value;
 														// Here the key strings are matched directly instead
@@ -648,12 +645,13 @@ namespace nsVeldeRel
 				}
 			}
 
+			// A root with no children leaves oNotifyInfo null: there is no notification.
+			if(oNotifyInfo == null)
+				return 0;
 			// oTags is never null here, so a parsed notification always gets an array, possibly of
 			// length 0.
 			if(oTags != null)
 			{
-				// If the root has no children, oNotifyInfo is still null at this point, and this
-				// line throws NullReferenceException.
 				oNotifyInfo.TagList = (TagInfo[]) (oTags.ToArray(typeof(TagInfo)));		// arraylist into array of RFID structures
 				return oTags.Count;														// return success
 			}
@@ -698,8 +696,7 @@ namespace nsVeldeRel
 		/// <param name="oRI">The <code>ReaderInfo</code> object for the heartbeat.</param>
 		public static void ParseAlienHeartbeat(string sHeartbeat, out ReaderInfo oRI)
 		{
-			// val carries over between elements. An element without text reuses the previous
-			// element's value under its own key.
+			// val is cleared for each element, so an element without text is skipped.
 			string key = "";
 			string val = "";
 
@@ -720,6 +717,7 @@ namespace nsVeldeRel
 					if(cRoute.NodeType == System.Xml.XmlNodeType.Element)
 					{
 						key = cRoute.Name;
+						val = "";
 						if(cRoute.HasChildNodes)
 						{
 							System.Xml.XmlNode node1 = cRoute.FirstChild;

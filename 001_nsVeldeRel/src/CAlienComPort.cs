@@ -10,7 +10,7 @@ namespace nsVeldeRel
 {
     internal class CAlienComPort : CBaseConnectionToReader
 	{
-        private static SerialStream mSS;
+        private SerialStream mSS;
 
         private StreamWriter mSW;
         private StreamReader mSR;
@@ -252,8 +252,14 @@ namespace nsVeldeRel
         internal override void Dispose()
         {
             mbDisposing = true;
+            // An open port is closed first: its reader thread ends and the device is released.
+            if (mbOpen)
+            {
+                Close(true);
+            }
             if (mTimer != null)
             {
+                mTimer.Close();
                 mTimer = null;
             }
 
@@ -282,8 +288,9 @@ namespace nsVeldeRel
                 CurrentSS.Open(msPort);
                 if (!CurrentSS.SetPortSettings((uint)miBaudRate))
                 {
-                    // -1 means the port opened but the baud rate could not be applied. mbOpen
-                    // stays false.
+                    // -1 means the port opened but the baud rate could not be applied. The port
+                    // is closed again and mbOpen stays false.
+                    CurrentSS.Close();
                     return -1;
                 }
                 CurrentSS.SetTimeouts(miDataTimeout, 0, 0, 0, 0);
@@ -308,7 +315,7 @@ namespace nsVeldeRel
             }
             catch (Exception e)
             {
-                throw new Exception("Exception opening Com Port: " + e.Message, e.InnerException);
+                throw new Exception("Exception opening Com Port: " + e.Message, e);
             }
             return errorcode;
         }
@@ -372,6 +379,8 @@ namespace nsVeldeRel
             mMessagesQ.Clear();
             mLinesQ.Clear();
             msMessage = "";
+            miCnt = 0;
+            miLinePtr = 0;
         }
 
         //Private constants and variables
@@ -390,6 +399,7 @@ namespace nsVeldeRel
         private volatile bool mbRebooting = false;
         private volatile bool mbSync = false;
         private string msMessage = "";
+        private readonly object moMessageLock = new object();
         private byte[] maBytes = new byte[2048];
         private int miCnt = 0;
         private int miLinePtr = 0;
@@ -587,7 +597,7 @@ namespace nsVeldeRel
         private string GetSynchMessage()
         {
             string messageToReturn = "";
-            lock (msMessage)
+            lock (moMessageLock)
             {
                 if (msMessage.Length > 0)
                 {
@@ -656,7 +666,7 @@ namespace nsVeldeRel
                 string sTemp = Encoding.ASCII.GetString(maBytes, 0, miCnt);
                 if (sTemp.EndsWith(sWatchFor))
                 {
-                    lock (msMessage)
+                    lock (moMessageLock)
                     {
                         msMessage = sTemp;
                     }

@@ -356,7 +356,7 @@ namespace nsVeldeRel
 			//start a background thread
 			ThreadStart ts = new ThreadStart(runListener);
 			mThreadObj = new Thread(ts);
-			Thread threadObj = new Thread(ts);
+			Thread threadObj = mThreadObj;
 			threadObj.Name = "Alien TCP Server Thread";
 			threadObj.IsBackground = true;
 			mbEndLoop = false;
@@ -580,7 +580,8 @@ namespace nsVeldeRel
 						//update timestamp
 						string id = state.id;
 						state.lastConnectionTime = System.DateTime.Now;
-						mhtConnections[id] = state;
+						lock (mhtConnections.SyncRoot)
+							mhtConnections[id] = state;
 						socket.BeginReceive(state.buffer, 0, 32767,
 											  SocketFlags.None, new AsyncCallback(this.receiveCallback), state);
 					}
@@ -589,6 +590,7 @@ namespace nsVeldeRel
 				//if 0 bytes are read, the connection is closed 
 				else
 				{
+					socket.Close();
 					this.removeConnection(state.id);
 				}
 
@@ -599,6 +601,9 @@ namespace nsVeldeRel
 			}
 			catch(Exception e)
 			{
+				// The receive chain ends here, so the connection is closed and forgotten.
+				socket.Close();
+				removeConnection(state.id);
 				if(OnSocketError != null)
 					OnSocketError("Exception in CAlienListener.receiveCallback(): " + e.Message);
 			}
@@ -619,9 +624,12 @@ namespace nsVeldeRel
 				try
 				{
 					msg = ((StateObject)mhtConnections[id]).msg + data;
-					if (msg.EndsWith(this.msTerminator))
+					// Everything up to the last terminator is complete; the rest waits for more data.
+					int end = msg.LastIndexOf(this.msTerminator, StringComparison.Ordinal);
+					if (end >= 0)
 					{
-						((StateObject)mhtConnections[id]).msg = "";
+						((StateObject)mhtConnections[id]).msg = msg.Substring(end + msTerminator.Length);
+						msg = msg.Substring(0, end + msTerminator.Length);
 						eom = true;
 					}
 					else
@@ -635,12 +643,13 @@ namespace nsVeldeRel
 						OnSocketError("Exception in CAlienListener.addData(): " + e.Message);
 				}
 			}
-			//if we encountered an EOM, fire the event
+			//if we encountered an EOM, fire the event for each message
 			//and clear the buffer
 			if (eom)
 				if(OnSMessageReceived != null)
 				{
-					OnSMessageReceived( id + " " + msg);
+					foreach (string m in msg.Split(new string[] { msTerminator }, StringSplitOptions.RemoveEmptyEntries))
+						OnSMessageReceived( id + " " + m + msTerminator);
 				}
 		}
 

@@ -105,6 +105,7 @@ namespace nsVeldeRel
 		public void Dispose()
 		{
 			DestroyInstance();
+			GC.SuppressFinalize(this);
 		}
 
 		#region Listener event handlers
@@ -113,7 +114,7 @@ namespace nsVeldeRel
 		private volatile bool mbListening = false;
 		private string msIPAddress = "";
 		private int miMaxNotifications = 100;
-		private static Queue mCurrentNotifications = new Queue();
+		private Queue mCurrentNotifications = new Queue();
 
 		private void DestroyInstance()
 		{
@@ -129,9 +130,10 @@ namespace nsVeldeRel
 
 			// if nobody handles the message, parse it into a
 			// notification and keep it for later retrieval
-			if(OnMessageReceived!=null && mbListening)
+			ServerMessageReceivedEventHandler handler = OnMessageReceived;
+			if(handler!=null && mbListening)
 			{
-				OnMessageReceived(msg);
+				handler(msg);
 			}
 			else
 			{
@@ -255,13 +257,13 @@ namespace nsVeldeRel
 		{			
 			int cnt = 0;
 
-			cnt = mCurrentNotifications.Count;
-
-			ni = new NotifyInfo[cnt];
-
-			if(cnt > 0)
+			lock (mCurrentNotifications.SyncRoot) 
 			{
-				lock (mCurrentNotifications.SyncRoot) 
+				cnt = mCurrentNotifications.Count;
+
+				ni = new NotifyInfo[cnt];
+
+				if(cnt > 0)
 				{
 					for(int i=0;i<cnt;i++)
 					{

@@ -146,6 +146,7 @@ namespace nsVeldeRel
 			// keep going until the semaphore says to stop and the thread is signaled to exit
 			while (EndThread == false)
 			{
+				iRecv = 0;
 				try
 				{
 					rRecvBytes = new byte[iBuffSize];
@@ -171,8 +172,8 @@ namespace nsVeldeRel
 						}
 					}
 				}
-				// iRecv is reset on errors, so a failed receive never re-raises the previous
-				// message.
+				// iRecv is reset before each receive, so a failed receive never re-raises the
+				// previous message.
 				if (iRecv > 0 && MessageReceived != null)
 				{
 					MessageReceived(this, Encoding.ASCII.GetString(rRecvBytes, 0, iRecv));

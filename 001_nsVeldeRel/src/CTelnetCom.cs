@@ -235,8 +235,8 @@ namespace nsVeldeRel
 					if (mSock.Connected)
 					{
 						mSock.Shutdown(System.Net.Sockets.SocketShutdown.Both);
-						mSock.Close();
 					}
+					mSock.Close();
 					mSock=null;
 				}
 				mbConnected = false;
@@ -295,7 +295,12 @@ namespace nsVeldeRel
 				}
 				#endregion	// open telnet connection
 			} // try
-			catch(Exception) {}
+			catch(Exception)
+			{
+				// A failed open releases its socket, so it reports no connection.
+				if (mSock != null)
+					mSock.Close();
+			}
 			finally
 			{
 				if (mSock != null)
@@ -368,8 +373,9 @@ namespace nsVeldeRel
 						Send(Convert.ToChar((short)1) + "Q\r\n");
 					}
 					mSock.Shutdown(System.Net.Sockets.SocketShutdown.Both);
-					mSock.Close();
 				}
+				// A socket the reader already dropped no longer reports Connected; it is closed too.
+				mSock.Close();
 				mbConnected = false;
 				mWorkerThread.Kill();
 				mWorkerThread.MessageReceived -= new MessageDelegate(mWorkerThread_MessageReceived);
@@ -424,20 +430,21 @@ namespace nsVeldeRel
 						// send control A
 						Send(Convert.ToChar((short)1) + "Q\r\n");
 					}
-					// Unlike Close(), this stops the worker thread before shutting down the
-					// socket, and does so only when the socket is still connected.
-					mWorkerThread.Kill();
-					mWorkerThread.MessageReceived -= new MessageDelegate(mWorkerThread_MessageReceived);
-					mWorkerThread.DataReceived -= new DataDelegate(mWorkerThread_DataReceived);
-					mWorkerThread.Disconnected -= new DisconnectDelegate(mWorkerThread_Disconnected);
-					if (mWorkerThread.ThreadObj.IsAlive)
-					{
-						mWorkerThread.ThreadObj.Abort();
-						System.Threading.Thread.Sleep(10);
-					}
-					mSock.Shutdown(System.Net.Sockets.SocketShutdown.Both);
-					mSock.Close();
 				}
+				// Unlike Close(), this stops the worker thread before shutting down the
+				// socket, also when the reader already dropped the connection.
+				mWorkerThread.Kill();
+				mWorkerThread.MessageReceived -= new MessageDelegate(mWorkerThread_MessageReceived);
+				mWorkerThread.DataReceived -= new DataDelegate(mWorkerThread_DataReceived);
+				mWorkerThread.Disconnected -= new DisconnectDelegate(mWorkerThread_Disconnected);
+				if (mWorkerThread.ThreadObj.IsAlive)
+				{
+					mWorkerThread.ThreadObj.Abort();
+					System.Threading.Thread.Sleep(10);
+				}
+				if (mSock.Connected)
+					mSock.Shutdown(System.Net.Sockets.SocketShutdown.Both);
+				mSock.Close();
 				mbConnected = false;
 			}
 			catch(System.Exception e)
@@ -586,16 +593,20 @@ namespace nsVeldeRel
 		internal override string SendReceiveMessage(string strToSend, bool bPrompt)
 		{
 			// Only one synchronous exchange may run at a time, because concurrent callers would
-			// read each other's replies from the shared buffer.
-			if (mbSync)
+			// read each other's replies from the shared buffer; the check and the flag are taken
+			// together.
+			lock (this)
 			{
-				throw (new Exception("SendReceiveMessage() busy."));
+				if (mbSync)
+				{
+					throw (new Exception("SendReceiveMessage() busy."));
+				}
+				if (mbConnected == false)
+				{
+					throw (new Exception("Not connected"));
+				}
+				mbSync = true;
 			}
-			if (mbConnected == false)
-			{
-				throw (new Exception("Not connected"));
-			}
-			mbSync = true;
 			string stemp, sres="";
 			stemp = strToSend;
 			if (!(strToSend.EndsWith("\r\n")))

@@ -177,6 +177,7 @@ namespace nsVeldeRel
             set
             {
                 mby_Terminator = value;
+                msTerminator = ((char)value).ToString();
             }
         }
         internal int UpdateInterval
@@ -188,6 +189,7 @@ namespace nsVeldeRel
             set
             {
                 miUpdateInterval = value;
+                mTimer.Interval = value;
             }
         }
         internal bool QuitOnFailure
@@ -205,8 +207,7 @@ namespace nsVeldeRel
             mb_EndLoop = false;
             m_ThreadObj = null;
             m_EndLoopMutex = new Mutex();
-            // The interval is read once here. Changing UpdateInterval later does not affect this
-            // timer.
+            // UpdateInterval sets this timer's interval again when it changes.
             mTimer = new System.Timers.Timer((double)miUpdateInterval);
             mTimer.Elapsed += new ElapsedEventHandler(mTimer_Elapsed);
             mTimer.AutoReset = true;
@@ -228,6 +229,7 @@ namespace nsVeldeRel
         public void Dispose()
         {
             Kill();
+            mTimer.Close();
         }
 
         /// <summary>
@@ -281,7 +283,9 @@ namespace nsVeldeRel
                         mMessageReceived((string)al[i]);
                 }
 
-                mTimer.Start();
+                // A Kill during this tick has ended the loop: the timer stays stopped.
+                if (!mb_EndLoop)
+                    mTimer.Start();
             }
             mbInsideElapsed = false;
         }
@@ -423,7 +427,7 @@ namespace nsVeldeRel
                             // Scan only the first state.length characters, which is everything
                             // received and not yet split into messages. Each terminator ends one
                             // message, and the terminator is kept in the message text.
-                            startPos = sb.IndexOf(msTerminator, fromPos, state.length - fromPos);
+                            startPos = sb.IndexOf(msTerminator, fromPos, state.length - fromPos, StringComparison.Ordinal);
                             while (startPos != -1)
                             {
                                 // The substring includes the terminator character. A piece of
@@ -443,7 +447,7 @@ namespace nsVeldeRel
                                 if (fromPos >= state.length)
                                     break;
                                 else
-                                    startPos = sb.IndexOf(msTerminator, fromPos, state.length - fromPos);
+                                    startPos = sb.IndexOf(msTerminator, fromPos, state.length - fromPos, StringComparison.Ordinal);
                             }
 
                             // The raw chunk always goes to the data queue, even when no terminator
@@ -470,8 +474,8 @@ namespace nsVeldeRel
                 else
                 {
                     // Zero bytes from EndReceive means the peer closed the socket. The loop only
-                    // ends here when QuitOnFailure is set. Otherwise the code falls through and
-                    // starts another receive.
+                    // ends here when QuitOnFailure is set. Otherwise no receive is started again on
+                    // the closed socket, and Run waits until Kill ends it.
                     if (mbQuitOnFailure)
                     {
                         if (Connected)
@@ -479,11 +483,11 @@ namespace nsVeldeRel
                             EndLoop = true;
                             mDisconnected("Socket disconnected!");
                         }
-                        // Setting the event releases Run, which is waiting on m_AsyncDone. Every
-                        // exit path from this callback must set it, or Run would block forever.
+                        // Setting the event releases Run, which is waiting on m_AsyncDone.
                         m_AsyncDone.Set();
                         return;
                     }
+                    return;
                 }
                 //
                 // this gets re-entered if no termination characters are found.
@@ -636,10 +640,10 @@ namespace nsVeldeRel
                             // count 0 and 600 together and start a new entry at 1100.
                             if (ts.TotalMilliseconds > miDuplicateEliminationTime)
                             {
-                                // A read outside the window adds a second entry for the same ID.
-                                // The earlier entry is kept.
+                                // An entry outside the window is kept; a later entry for the same
+                                // ID may still be inside it, else a new entry is added.
                                 bAddTag = true;
-                                break;
+                                continue;
                             }
                             else
                             {
@@ -667,7 +671,7 @@ namespace nsVeldeRel
                             if (ts.TotalMilliseconds > miDuplicateEliminationTime)
                             {
                                 bAddTag = true;
-                                break;
+                                continue;
                             }
                             else // increment count only
                             {

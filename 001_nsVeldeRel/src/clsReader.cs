@@ -483,7 +483,7 @@ namespace nsVeldeRel
                (strTemp.ToUpper().IndexOf("REBOOT") >= 0) ||
                (strTemp.ToUpper().IndexOf("AUTOMODERESET") >= 0) ||
                (strTemp.ToUpper().IndexOf("FACTORYSETTINGS") >= 0))
-                  lock (mQUpdateFlags)
+                  lock (mQUpdateFlags.SyncRoot)
                   {
                      mQUpdateFlags.Enqueue(true);
                   }
@@ -659,13 +659,13 @@ namespace nsVeldeRel
                {
                   if (wasAutomode)
                   {
-                     // Send itself adds a char 1 prefix, so this text carries the prefix twice.
-                     Send((char)1 + "Set AutoMode = On\r\n", false);
+                     // Send itself adds the char 1 prefix.
+                     Send("Set AutoMode = On\r\n", false);
                      Thread.Sleep(5);
                   }
                   if (wasNotifyMode)
                   {
-                     Send((char)1 + "Set NotifyMode = On\r\n", false);
+                     Send("Set NotifyMode = On\r\n", false);
                      Thread.Sleep(10);
                   }
 
@@ -688,6 +688,11 @@ namespace nsVeldeRel
                      mSerialCom.Close();
                      return "Can't connect";
                   }
+               }
+               else
+               {
+                  // The mode query failed: the port is released and its error returned.
+                  mSerialCom.Close(true);
                }
             }
             else
@@ -974,9 +979,16 @@ namespace nsVeldeRel
          // Factory reset can take far longer than a normal reply, so the timeout is raised to
          // 20000 ms for this call and then restored.
          ComTimeOutInterval = 20000;
-         string sres = SendReceive("FactorySettings", false);
-         // Not restored if SendReceive throws.
-         ComTimeOutInterval = tt;
+         string sres;
+         try
+         {
+            sres = SendReceive("FactorySettings", false);
+         }
+         finally
+         {
+            // Restored also when SendReceive throws.
+            ComTimeOutInterval = tt;
+         }
          return sres;
       }
 
@@ -1632,7 +1644,7 @@ namespace nsVeldeRel
             mTimer.Stop();
 
             // check if an update is needed:
-            lock (mQUpdateFlags)
+            lock (mQUpdateFlags.SyncRoot)
             {
                // The queue holds pending refresh requests; one "i" query serves one request, and
                // it is dequeued only when the query succeeds, so a failure retries on the next

@@ -277,74 +277,80 @@ namespace nsVeldeRel
 				return "No reader found";
 			}
 
-			lock(moSerialPadLock)
+			// Should a handler throw, the finally below still clears the guard.
+			try
 			{
-				foreach(string strPort in strports)
+				lock(moSerialPadLock)
 				{
-					if(strPort == null)
-						continue;
-					strName = checkThisComPort(strPort);
-
-					if(mldComReaders.Contains(strPort))
+					foreach(string strPort in strports)
 					{
-						// A copy is handed to the event handlers; the stored entry itself is not
-						// changed by a renewal.
-						oReaderInfo = new ReaderInfo((ReaderInfo)mldComReaders[strPort]);
+						if(strPort == null)
+							continue;
+						strName = checkThisComPort(strPort);
 
-						if(strName.Length > 0)
+						if(mldComReaders.Contains(strPort))
+						{
+							// A copy is handed to the event handlers; the stored entry itself is not
+							// changed by a renewal.
+							oReaderInfo = new ReaderInfo((ReaderInfo)mldComReaders[strPort]);
+
+							if(strName.Length > 0)
+							{
+								iCount++;
+
+								if(ReaderRenewedOnSerial != null)
+									ReaderRenewedOnSerial(oReaderInfo);
+								if(ReaderRenewed != null)
+									ReaderRenewed(oReaderInfo);
+							}
+							else //no reader anymore! Remove it
+							{
+								mldComReaders.Remove(strPort);
+
+								if(ReaderRemovedOnSerial != null)
+									ReaderRemovedOnSerial(oReaderInfo);
+								if(ReaderRemoved != null)
+									ReaderRemoved(oReaderInfo);
+								// The loop stops after the first removal, so remaining ports are only
+								// checked on the next pass.
+								break;
+							}
+						}
+						else if(strName.Length > 0)
 						{
 							iCount++;
 
-							if(ReaderRenewedOnSerial != null)
-								ReaderRenewedOnSerial(oReaderInfo);
-							if(ReaderRenewed != null)
-								ReaderRenewed(oReaderInfo);
-						}
-						else //no reader anymore! Remove it
-						{
-							mldComReaders.Remove(strPort);
+							oReaderInfo = new ReaderInfo();
+							oReaderInfo.Name = strName;
+							// The digits after "COM" are the port number, e.g. 12 for "COM12"; strPort
+							// is kept as the dictionary key and shown in IPAddress.
+							oReaderInfo.ComPort = int.Parse(strPort.Substring(3));
+							oReaderInfo.IPAddress = strPort;
 
-							if(ReaderRemovedOnSerial != null)
-								ReaderRemovedOnSerial(oReaderInfo);
-							if(ReaderRemoved != null)
-								ReaderRemoved(oReaderInfo);
-							// The loop stops after the first removal, so remaining ports are only
-							// checked on the next pass.
-							break;
-						}
-					}
-					else if(strName.Length > 0)
-					{
-						iCount++;
+							oReaderInfo.LatestHeartbeat = 0;
 
-						oReaderInfo = new ReaderInfo();
-						oReaderInfo.Name = strName;
-						// Only the fourth character is read, so "COM12" parses as port 1; strPort
-						// is kept as the dictionary key and shown in IPAddress.
-						oReaderInfo.ComPort = int.Parse(strPort.Substring(3,1));
-						oReaderInfo.IPAddress = strPort;
-
-						oReaderInfo.LatestHeartbeat = 0;
-
-						oReaderInfo.InterfaceType = ComInterface.enumSerial;
+							oReaderInfo.InterfaceType = ComInterface.enumSerial;
 						
-						mldComReaders.Add(strPort, oReaderInfo);
+							mldComReaders.Add(strPort, oReaderInfo);
 
-						// Added events are raised only while serial monitoring is on; a manual
-						// check still records the reader silently.
-						if(mbComPortsMonitoring)
-						{
-							if(ReaderAddedOnSerial != null)
-								ReaderAddedOnSerial(oReaderInfo);
+							// Added events are raised only while serial monitoring is on; a manual
+							// check still records the reader silently.
+							if(mbComPortsMonitoring)
+							{
+								if(ReaderAddedOnSerial != null)
+									ReaderAddedOnSerial(oReaderInfo);
 
-							if(ReaderAdded != null)
-								ReaderAdded(oReaderInfo);
+								if(ReaderAdded != null)
+									ReaderAdded(oReaderInfo);
+							}
 						}
 					}
 				}
 			}
-
-			mbCheckingComPorts = false;
+			finally
+			{
+				mbCheckingComPorts = false;
+			}
 
 			if(iCount == 0)
 				return "No reader found";
@@ -361,7 +367,7 @@ namespace nsVeldeRel
 				oReader.Disconnect();
 			try
 			{
-				oReader.InitOnCom(int.Parse(name.Substring(3,1)));
+				oReader.InitOnCom(int.Parse(name.Substring(3)));
 				string strResult = oReader.Connect();
 				if(strResult != "Connected")
 					return "";
@@ -391,25 +397,31 @@ namespace nsVeldeRel
 				return;
 			mbInsideElapsed = true;
 
-			if(mTimer != null)
+			try
 			{
-				mTimer.Stop();
+				if(mTimer != null)
+				{
+					mTimer.Stop();
 	
-				if(mbComPortsMonitoring)
-					CheckComPorts();
+					if(mbComPortsMonitoring)
+						CheckComPorts();
 				
-				if(mbNetworkMonitoring)
-					UpdateNetworkReaders();
+					if(mbNetworkMonitoring)
+						UpdateNetworkReaders();
 
-				if(ReaderListUpdated != null)
-					ReaderListUpdated();
-
-				// The timer is restarted only if StopListening was not called during this tick.
-				if(mbMonitoring)
-					mTimer.Start();
+					if(ReaderListUpdated != null)
+						ReaderListUpdated();
+				}
 			}
+			finally
+			{
+				// The timer is restarted, also after a probe or handler threw, only if
+				// StopListening was not called during this tick.
+				if(mTimer != null && mbMonitoring)
+					mTimer.Start();
 
-			mbInsideElapsed = false;
+				mbInsideElapsed = false;
+			}
 		}
 
 		private void ManageNewMessage(string data)

@@ -21,7 +21,7 @@ public class ParseTests
     public void XmlNotificationAfterTitleLine()
     {
         string s = "#Alien Reader Notification\r\n<VeldeRel-Reader-Notification><ReaderName>Dock2</ReaderName><IPAddress>127.0.0.1</IPAddress>" +
-                   "<VeldeRel-Tag-List><Tag><TagID>AAAA</TagID><Antenna>1</Antenna></Tag><Tag><TagID>BBBB</TagID><ReadCount>4</ReadCount></Tag></VeldeRel-Tag-List>" +
+                   "<VeldeRel-Tag-List><Tag><TagID>AAAA</TagID><Antenna>1</Antenna><DiscoveryTime/></Tag><Tag><TagID>BBBB</TagID><ReadCount>4</ReadCount></Tag></VeldeRel-Tag-List>" +
                    "</VeldeRel-Reader-Notification>\r\n\0";
         NotifyInfo ni;
         Assert.Equal(2, AlienUtils.ParseNotification(s, out ni));
@@ -37,7 +37,7 @@ public class ParseTests
         Assert.Equal(2, AlienUtils.ParseTagList("Tag:A1, Ant:0, Count:2\r\nTag:B2, Ant:1, Count:5\r\n", out tags));
         Assert.Equal("B2", tags[1].TagID);
         Assert.Equal(5, tags[1].ReadCount);
-        Assert.Equal(2, AlienUtils.ParseTagList("<Alien-RFID-Tag-List><Alien-RFID-Tag><TagID>C3</TagID><Antenna>1</Antenna></Alien-RFID-Tag>" +
+        Assert.Equal(2, AlienUtils.ParseTagList("<Alien-RFID-Tag-List><Alien-RFID-Tag><TagID>C3</TagID><Antenna>1</Antenna><TagData></TagData></Alien-RFID-Tag>" +
                                                "<Alien-RFID-Tag><TagID>D4</TagID><Antenna>0</Antenna></Alien-RFID-Tag></Alien-RFID-Tag-List>", out tags));
         Assert.Equal("C3", tags[0].TagID);
         Assert.Equal(1, tags[0].Antenna);
@@ -54,6 +54,7 @@ public class ParseTests
         Assert.Contains("ParseXMLTagList", Assert.Throws<Exception>(() => AlienUtils.ParseTagList("<List><Tag><TagID>A</TagID></List>", out tags)).Message);
         Assert.Equal(0, AlienUtils.ParseNotification("#Alien\r\n#ReaderName: X\r\n\0", out ni));
         Assert.Null(ni.TagList);
+        Assert.Equal(0, AlienUtils.ParseNotification("<VeldeRel-Reader-Notification/>", out ni));
         Assert.ThrowsAny<System.Xml.XmlException>(() => AlienUtils.ParseNotification("<VeldeRel-Notify><ReaderName>X</Reader", out ni));
     }
 }

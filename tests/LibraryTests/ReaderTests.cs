@@ -70,7 +70,7 @@ public class ReaderTests
     public void LostReaderEndsTheLinkWhenQuitOnSocketFailure()
     {
         var gone = new ManualResetEvent(false);
-        clsReader reader;
+        clsReader reader, staying;
         using (var standIn = new StandIn())
         {
             reader = new clsReader();
@@ -79,8 +79,15 @@ public class ReaderTests
             Assert.Equal("Connected", reader.Connect());
             reader.Login("alien", "password");
             reader.Disconnected += msg => gone.Set();
+            // Without QuitOnSocketFailure the link stays until Disconnect, and waits idle till then.
+            staying = new clsReader();
+            staying.ConnectAndLogin("127.0.0.1", standIn.Port, "alien", "password");
         }
         Assert.True(gone.WaitOne(5000));
         Assert.False(reader.IsConnected);
+        var busy = System.Diagnostics.Process.GetCurrentProcess().TotalProcessorTime;
+        Thread.Sleep(2000);
+        Assert.True((System.Diagnostics.Process.GetCurrentProcess().TotalProcessorTime - busy).TotalMilliseconds < 1000);
+        staying.Disconnect();
     }
 }

@@ -77,6 +77,62 @@ public class ServerTests
     }
 
     [Fact]
+    public void EachServerKeepsItsOwnNotificationsOneByOne()
+    {
+        int portA = StandIn.FreePort(), portB = StandIn.FreePort();
+        var a = new CAlienServer(portA, "127.0.0.1");
+        var b = new CAlienServer(portB, "127.0.0.1");
+        a.StartListening();
+        b.StartListening();
+        using (var c = new TcpClient("127.0.0.1", portA))
+        using (var d = new TcpClient("127.0.0.1", portB))
+        {
+            // Two notifications in one chunk, and the start of a third, whose rest comes later.
+            Write(c, Note("A1") + Note("A2") + "#Alien Reader Notification Message\r\n#ReaderName: A3");
+            Write(d, Note("B1"));
+            Assert.Equal(new[] { "A1", "A2" }, Kept(a, 2));
+            Write(c, "\r\nTag:3333, Ant:0\r\n\0");
+            Assert.Equal(new[] { "A3" }, Kept(a, 1));
+            Assert.Equal(new[] { "B1" }, Kept(b, 1));
+            // A client that is done is let go: the server closes its side too.
+            c.Client.Shutdown(SocketShutdown.Send);
+            c.ReceiveTimeout = 5000;
+            Assert.Equal(0, c.GetStream().Read(new byte[1], 0, 1));
+        }
+        a.StopListening();
+        b.StopListening();
+    }
+
+    static string Note(string reader)
+    {
+        return "#Alien Reader Notification Message\r\n#ReaderName: " + reader + "\r\nTag:1111, Ant:0\r\n\0";
+    }
+
+    static void Write(TcpClient c, string text)
+    {
+        byte[] bytes = Encoding.ASCII.GetBytes(text);
+        c.GetStream().Write(bytes, 0, bytes.Length);
+    }
+
+    /// <summary>The reader names of the next notifications the server keeps, once it has kept that many.</summary>
+    static string[] Kept(CAlienServer server, int count)
+    {
+        var names = new System.Collections.Generic.List<string>();
+        SpinWait.SpinUntil(() =>
+        {
+            INotifyInfo[] kept;
+            server.GetCurrentNotifications(out kept);
+            foreach (INotifyInfo ni in kept) names.Add(ni.ReaderName);
+            return names.Count >= count;
+        }, 5000);
+        Thread.Sleep(300);
+        INotifyInfo[] more;
+        server.GetCurrentNotifications(out more);
+        foreach (INotifyInfo ni in more) names.Add(ni.ReaderName);
+        return names.ToArray();
+    }
+
+    [Fact]
     public void ServerBoundToOneAddressHasNoAddressList()
     {
         var server = new CAlienServer(StandIn.FreePort(), "127.0.0.1");
