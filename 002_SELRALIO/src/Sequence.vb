@@ -84,11 +84,10 @@ Public Class Sequence
         Dim drDataRows() As DataRow
         Dim drDataRow As DataRow
 
-        Try
-            ' Runs until Shutdown aborts the thread or any exception, which is printed and ends
-            ' the loop.
-            While 1
-
+        ' Runs until Shutdown aborts the thread. An exception is printed and ends only that
+        ' pass: the next pass takes the reads that came meanwhile.
+        While 1
+            Try
                 SyncLock dbFilters
                     SyncLock dsSequence
                         drDataRows = dsSequence.Tables("dtPreProcess").Select
@@ -139,12 +138,12 @@ Public Class Sequence
 
                     Next
                 End SyncLock
+            Catch ex As Exception
+                Console.WriteLine(ex.Message)
+            End Try
 
-                Thread.Sleep(50)
-            End While
-        Catch ex As Exception
-            Console.WriteLine(ex.Message)
-        End Try
+            Thread.Sleep(50)
+        End While
     End Sub
 
     Public Sub StartThread(ByVal drReaderEvents() As DataRow)
