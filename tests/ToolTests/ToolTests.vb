@@ -41,6 +41,10 @@ Public Class ToolTests
                                         form = New tcpServer.TCPServer
                                         Application.Run(form)
                                     End Sub)
+        ' The window shows, and answers, before any client connects.
+        Assert.True(WaitUntil(Function() form IsNot Nothing AndAlso form.IsHandleCreated))
+        Assert.True(form.BeginInvoke(New Action(Sub() Application.DoEvents())).AsyncWaitHandle.WaitOne(5000))
+        Dim list As ListBox = CType(form.Controls("ListBox1"), ListBox)
         Dim first As TcpClient = Nothing
         Assert.True(WaitUntil(Function()
                                   Try
@@ -51,21 +55,34 @@ Public Class ToolTests
                                   End Try
                               End Function))
         Send(first, "hello")
-        Assert.True(WaitUntil(Function() form IsNot Nothing AndAlso form.Controls("ListBox1") IsNot Nothing))
-        Dim list As ListBox = CType(form.Controls("ListBox1"), ListBox)
         Assert.True(WaitUntil(Function() list.Items.Contains("hello")))
 
-        ' The window waits for the client's next message; the click is taken once it comes.
+        ' Clear is taken at once, while the client sends nothing.
+        Thread.Sleep(500)
         form.BeginInvoke(New Action(Sub() CType(form.Controls("butClear"), Button).PerformClick()))
-        Send(first, "ping")
         Assert.True(WaitUntil(Function() list.Items.Count = 0))
 
+        ' A client that closes is let go with no line for it; the next one is taken.
         first.Close()
+        Thread.Sleep(1000)
+        Assert.Equal(0, list.Items.Count)
         form.BeginInvoke(New Action(Sub() CType(form.Controls("butConnect"), Button).PerformClick()))
         Using second As New TcpClient("127.0.0.1", 100)
             Send(second, "second client")
             Assert.True(WaitUntil(Function() list.Items.Contains("second client")))
         End Using
+        ' A connection that breaks is reported once, not on every tick.
+        Dim broken As New TcpClient("127.0.0.1", 100)
+        Send(broken, "last")
+        Assert.True(WaitUntil(Function() list.Items.Contains("last")))
+        broken.Client.LingerState = New LingerOption(True, 0)
+        broken.Client.Close()
+        Assert.True(WaitUntil(Function() Application.OpenForms.Count > 1))
+        Dim box As Form = Application.OpenForms.OfType(Of Form)().First(Function(f) f IsNot form)
+        box.BeginInvoke(New Action(Sub() box.Close()))
+        Assert.True(WaitUntil(Function() Application.OpenForms.Count = 1))
+        Thread.Sleep(1000)
+        Assert.Equal(1, Application.OpenForms.Count)
         form.BeginInvoke(New Action(Sub() form.Close()))
         Assert.True(ui.WaitOne(10000))
     End Sub
