@@ -118,6 +118,7 @@ Public Class Base
                     SELRALIOReaders(index) = New Readers
                     SELRALIOReaders(index).ReaderID = CStr(ReaderID)
                     SELRALIOReaders(index).ReaderName = ReaderName
+                    SELRALIOReaders(index).ReaderType = ReaderType
                     ' Every reader gets the same logger address and port. They are already loaded
                     ' because the Logger loop runs first, whatever the node order in the file.
                     SELRALIOReaders(index).IPLogAddress = strIPAddress
@@ -211,7 +212,8 @@ Public Class Base
             readerThread.Start()
 
         Catch ex As Exception
-
+            ' The status log is closed here too, so a later Start can open it again.
+            FileClose(intLogHandle)
             Console.WriteLine(ex.Message)
         End Try
         ' Always returns Nothing. An exception stops the remaining readers and leaves the polling
@@ -238,9 +240,11 @@ Public Class Base
                 For i = 0 To intReaderCount - 1
                     SyncLock dsEvents
 
-                        If ReaderType.ToUpper = "SERIAL" Then
-                            drFiltered = dsEvents.Tables("dtEvents").Select("ReaderID=" & i)
-                        ElseIf ReaderType.ToUpper = "TCP" Then
+                        ' Each reader is matched by its own type. ReaderID is a text column, so the
+                        ' serial reader's index is compared as text.
+                        If SELRALIOReaders(i).ReaderType.ToUpper = "SERIAL" Then
+                            drFiltered = dsEvents.Tables("dtEvents").Select("ReaderID='" & i & "'")
+                        ElseIf SELRALIOReaders(i).ReaderType.ToUpper = "TCP" Then
                             drFiltered = dsEvents.Tables("dtEvents").Select("ReaderID='" & SELRALIOReaders(i).IPAddress & "'")
                         End If
 
@@ -499,6 +503,7 @@ Public Class Base
 
 
         Catch ex As Exception
+            Console.WriteLine("datalogger : " & ex.Message)
         End Try
     End Sub
     ''' <summary>

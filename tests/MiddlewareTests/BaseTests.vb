@@ -3,13 +3,15 @@ Public Class BaseTests
     Private Shared ReadOnly middleware As New SELRALIO.Base
 
     <Fact>
-    Public Sub NotificationIsLoggedAndFilteredPastADisabledReader()
+    Public Sub NotificationIsLoggedAndFilteredBesideASerialAndADisabledReader()
         Using standIn As New StandIn()
+            ' A serial reader before the TCP one, and a disabled one of another type after it.
             Dim dir As String = UseConfig(
-                "<Reader id=""1"" name=""Off"" type=""TCP"" enabled=""False""><Setting name=""IP"">127.0.0.2</Setting><Setting name=""Output"">Seq</Setting></Reader>" &
+                "<Reader id=""3"" name=""Bench"" type=""Serial"" enabled=""True""><Setting name=""Port"">COM9</Setting><Setting name=""Output"">Seq</Setting></Reader>" &
                 "<Reader id=""2"" name=""Dock"" type=""TCP"" enabled=""True""><Setting name=""IP"">127.0.0.1</Setting><Setting name=""IPPort"">" & standIn.Port & "</Setting>" &
                 "<Setting name=""NotifyAddress"">127.0.0.1</Setting><Setting name=""NotifyPort"">23</Setting><Setting name=""AntennaSequence"">0</Setting>" &
                 "<Setting name=""Attenuation"">0</Setting><Setting name=""AutoStopTimer"">0</Setting><Setting name=""Output"">Seq</Setting></Reader>" &
+                "<Reader id=""1"" name=""Off"" type=""Serial"" enabled=""False""><Setting name=""Port"">COM8</Setting><Setting name=""Output"">Seq</Setting></Reader>" &
                 "<Sequence name=""Seq""><Filter>Mask1</Filter></Sequence><Filter name=""Mask1""><Setting name=""Mask"">E2</Setting></Filter>")
             ClearTables()
             Sql("insert into KaLocMst values (3, 'Gate')", "insert into KaDevMst values ('127.0.0.1', '0,1', 3)")

@@ -13,6 +13,7 @@ Namespace SELRALIO
         Public ReaderID As String
         Public ReaderName As String
         Public ReaderModel As String
+        Public ReaderType As String
         Public serial_PORT As String
         Public serial_BAUD As String
         Public FilterSequence As New Sequence
