@@ -428,12 +428,13 @@ Public Class Filters
                     objXmlNodeL = objXmlDoc.GetElementsByTagName("FilteredLog")
                     objXmlNode = objXmlNodeL.Item(0)
                     FrgList = objXmlDoc.CreateDocumentFragment()
+                    ' The values are escaped, so they are stored as text whatever characters they hold.
                     FrgList.InnerXml = _
-                    "<Data><ReaderID>" & strReaderId & _
-                    "</ReaderID><EventData>" & strEventData & _
+                    "<Data><ReaderID>" & System.Security.SecurityElement.Escape(strReaderId) & _
+                    "</ReaderID><EventData>" & System.Security.SecurityElement.Escape(strEventData) & _
                     "</EventData><Status>" & strStatus & _
                     "</Status><Timestamp>" & Format(Now, objFormat) & _
-                    "</Timestamp><Antenna>" & strAntenna & "</Antenna></Data>"
+                    "</Timestamp><Antenna>" & System.Security.SecurityElement.Escape(strAntenna) & "</Antenna></Data>"
                     objXmlNode.AppendChild(FrgList)
                     FrgList = Nothing
                     objXmlDoc.Save(strFilePath & "\SELRALIO_FilterLog.xml")

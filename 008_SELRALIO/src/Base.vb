@@ -381,11 +381,12 @@ Public Class Base
 
                 data = xmlRawData.CreateDocumentFragment
 
+                ' The values are escaped, so they are stored as text whatever characters they hold.
                 data.InnerXml = "<Data>" & _
-                                "<ReaderID>" & strReaderID & "</ReaderID>" & _
-                                "<EventData>" & strEventData & "</EventData>" & _
-                                "<Timestamp>" & strTimestamp & "</Timestamp>" & _
-                                "<Antenna>" & strAntennaNo & "</Antenna>" & _
+                                "<ReaderID>" & System.Security.SecurityElement.Escape(strReaderID) & "</ReaderID>" & _
+                                "<EventData>" & System.Security.SecurityElement.Escape(strEventData) & "</EventData>" & _
+                                "<Timestamp>" & System.Security.SecurityElement.Escape(strTimestamp) & "</Timestamp>" & _
+                                "<Antenna>" & System.Security.SecurityElement.Escape(strAntennaNo) & "</Antenna>" & _
                                 "</Data>"
 
                 tagNode.AppendChild(data)

@@ -66,10 +66,11 @@ Public Class Readers
                 Dim elemList As XmlNodeList = xmlDoc.GetElementsByTagName("RawDataLog")
                 Dim myElement As XmlNode = elemList.Item(0)
                 Dim myXmlDocumentFragment As XmlDocumentFragment = xmlDoc.CreateDocumentFragment()
+                ' The values are escaped, so they are stored as text whatever characters they hold.
                 myXmlDocumentFragment.InnerXml = ("<Data>" _
-                                                  + "<ReaderID>" + strReaderID + "</ReaderID>" _
-                                                  + "<EventData>" + strEventData + "</EventData>" _
-                                                  + "<Timestamp>" + strTimestamp + "</Timestamp>" _
+                                                  + "<ReaderID>" + System.Security.SecurityElement.Escape(strReaderID) + "</ReaderID>" _
+                                                  + "<EventData>" + System.Security.SecurityElement.Escape(strEventData) + "</EventData>" _
+                                                  + "<Timestamp>" + System.Security.SecurityElement.Escape(strTimestamp) + "</Timestamp>" _
                                                   + "</Data>" _
                                                  )
                 myElement.AppendChild(myXmlDocumentFragment)

@@ -88,11 +88,11 @@ Namespace SELRALIO
                     newCheeseFragment = xDoc.CreateDocumentFragment()
                     'assign data to the fragment
 
-                    newCheeseFragment.InnerXml = "<Data><ReaderID>" + strReaderID + "</ReaderID><EventData>" _
-                    + strEventData + "</EventData><Timestamp>" + strTimestamp + "</Timestamp></Data>"
+                    newCheeseFragment.InnerXml = "<Data><ReaderID>" + System.Security.SecurityElement.Escape(strReaderID) + "</ReaderID><EventData>" _
+                    + System.Security.SecurityElement.Escape(strEventData) + "</EventData><Timestamp>" + System.Security.SecurityElement.Escape(strTimestamp) + "</Timestamp></Data>"
 
-                    ' InnerXml parses the joined strings, so markup in the values becomes child
-                    ' nodes, and text that does not parse throws and that entry is not written.
+                    ' The values are escaped before InnerXml parses the joined strings, so they are
+                    ' stored as text whatever characters they hold.
                     xNode.AppendChild(newCheeseFragment)
                     newCheeseFragment = Nothing
 
