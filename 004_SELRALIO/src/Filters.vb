@@ -404,7 +404,7 @@ Public Class Filters
                     With objXmlWriter
                         .Indentation = 4
                         .IndentChar = ChrW(32)
-                        .Formatting = CType(.Indentation, System.Xml.Formatting)
+                        .Formatting = System.Xml.Formatting.Indented
                         .WriteStartDocument()
                         .WriteStartElement("FilteredLog")
                         .WriteStartElement("Data")
@@ -508,6 +508,8 @@ Public Class Filters
                 Next
             End If
         Catch ex As Exception
+            ' A reader left open by the failure would refuse every later command on mCmd1.
+            If Not mRdr Is Nothing Then mRdr.Close()
             Console.WriteLine(ex.Message)
         End Try
 
@@ -547,15 +549,18 @@ Public Class Filters
         objXmlD.Load("SELRALIO.xml")
         objXmlN = objXmlD.SelectNodes("/SELRALIOEMS/Reader")
         For Each objNode In objXmlN
-            Dim iCount As Integer
-            For iCount = 0 To objNode.ChildNodes.Count - 1
-                objAttValue = objNode.ChildNodes(iCount).Attributes(0).Value
-                objInnerText = objNode.ChildNodes(iCount).InnerText
-                Select Case objAttValue
-                    Case "IP"
-                        strReaderID = objInnerText
-                End Select
-            Next
+            ' Only the reader with this id gives its IP, as in Base.GetIPAddress.
+            If objNode.Attributes(0).Value = ReaderID Then
+                Dim iCount As Integer
+                For iCount = 0 To objNode.ChildNodes.Count - 1
+                    objAttValue = objNode.ChildNodes(iCount).Attributes(0).Value
+                    objInnerText = objNode.ChildNodes(iCount).InnerText
+                    Select Case objAttValue
+                        Case "IP"
+                            strReaderID = objInnerText
+                    End Select
+                Next
+            End If
         Next
         objXmlN = Nothing
         Return strReaderID

@@ -19,12 +19,14 @@ Public Class FilterTests
 
     <Fact>
     Public Sub MaskKeepsOnlyMatchingTagsStoredWithTheirLocation()
-        UseConfig("<Filter name=""Mask1""><Setting name=""Mask"">E200</Setting></Filter>")
+        ' A read named by its reader's id is stored with that reader's IP.
+        UseConfig("<Reader id=""1""><Setting name=""IP"">127.0.0.1</Setting></Reader><Reader id=""2""><Setting name=""IP"">127.0.0.2</Setting></Reader>" &
+                  "<Filter name=""Mask1""><Setting name=""Mask"">E200</Setting></Filter>")
         ClearTables()
         Sql("insert into KaLocMst values (7, 'Dock door 7')", "insert into KaDevMst values ('127.0.0.1', '0,1', 7)")
         Dim f As New SELRALIO.Filters
         f.MaskGetSettings("Mask1")
-        f.AddDataEvents(Reads({Ip, "E2001111", Now, "1"}, {Ip, "30001111", Now, "1"}))
+        f.AddDataEvents(Reads({"1", "E2001111", Now, "1"}, {Ip, "30001111", Now, "1"}))
         Assert.True(f.MaskFilterProcess("dtTempTable", True))
         Assert.Equal({"E2001111 127.0.0.1 1 7"}, Sql("select TagID || ' ' || TagIpaddr || ' ' || Tagantno || ' ' || TagLocid from katagtrn"))
         f.Shutdown()
@@ -70,8 +72,10 @@ Public Class FilterTests
         ClearTables()
         Sql("insert into kaipaddr (IpAddr) values ('alerthost')", "insert into KaLocMst values (1, 'Dock')",
             "insert into KaDevMst values ('127.0.0.1', '0', 1)", "insert into KaItmMst values (1, 'Crate')",
-            "insert into KaItmMap values ('X1', 1, now() - interval '1 day', 1)")
+            "insert into KaItmMap values ('X1', 1, now() - interval '1 day', 1)", "insert into KaItmMap values ('X0', 1, null, 1)")
         Dim f As New SELRALIO.Filters
+        ' An item without an expiry date fails its check; the reads after it are still stored.
+        f.TCPIpSend(Ip, "X0", Format(Now, "MM/dd/yyyy HH:mm:ss"), "0")
         f.TCPIpSend(Ip, "X1", Format(Now, "MM/dd/yyyy HH:mm:ss"), "0")
         f.TCPIpSend(Ip, "X2", Format(Now, "MM/dd/yyyy HH:mm:ss"), "0")
         Dim log As String = Path.Combine(dir, "net-send.log")
@@ -80,7 +84,7 @@ Public Class FilterTests
         Dim alert As String = Assert.Single(File.ReadAllLines(log))
         Assert.StartsWith("alerthost RFID Alert Message Expired Crate ( X1 )", alert)
         Assert.EndsWith("Location Dock", alert)
-        Assert.Equal({"X1", "X2"}, Sql("select TagID from katagtrn order by TagID"))
+        Assert.Equal({"X0", "X1", "X2"}, Sql("select TagID from katagtrn order by TagID"))
         f.Shutdown()
     End Sub
 End Class
