@@ -19,9 +19,11 @@ Module Module1
         System.Windows.Forms.Application.Run()
     End Sub
     Public Sub OpenConfig(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        ' Each Config click builds a new instance, and the tray menu waits until it closes.
+        ' Each Config click builds a new instance, and the tray menu waits until it closes; it is
+        ' disposed then.
         Dim f2 As New Form2
         f2.ShowDialog()
+        f2.Dispose()
     End Sub
     Private Sub EndApp(ByVal sender As System.Object, ByVal e As System.EventArgs)
         ' Hide the icon first so it does not linger in the tray after exit.

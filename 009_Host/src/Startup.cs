@@ -105,6 +105,8 @@ namespace Host
                 }
                 this.selralio.Initialize();
                 this.selralioRunning = true;
+                // The icon shown so far is let go before the next one is loaded.
+                if (this.systray.Icon != null) this.systray.Icon.Dispose();
                 this.systray.Icon = (System.Drawing.Icon)null;
                 this.systray.Icon = new System.Drawing.Icon(Application.StartupPath + "\\gears.ico");
             }
@@ -176,6 +178,7 @@ namespace Host
                     this.selralio.Shutdown();
                     this.selralioRunning = false;
                 }
+                if (this.systray.Icon != null) this.systray.Icon.Dispose();
                 this.systray.Icon = (System.Drawing.Icon)null;
                 // A different icon marks the stopped state; gears.ico marks running.
                 this.systray.Icon = new System.Drawing.Icon(Application.StartupPath + "\\filters.ico");
