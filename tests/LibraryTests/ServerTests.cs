@@ -99,6 +99,12 @@ public class ServerTests
             c.ReceiveTimeout = 5000;
             Assert.Equal(0, c.GetStream().Read(new byte[1], 0, 1));
         }
+        // A client that resets its connection is let go too.
+        var e = new TcpClient("127.0.0.1", portB);
+        Write(e, "#Alien");
+        e.Client.LingerState = new LingerOption(true, 0);
+        e.Client.Close();
+        Assert.True(SpinWait.SpinUntil(() => b.ActiveConnectionsCount == 0, 5000));
         a.StopListening();
         b.StopListening();
     }
