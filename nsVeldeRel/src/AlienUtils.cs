@@ -64,7 +64,7 @@ namespace nsVeldeRel
 			}
 			#endregion
 
-			string[] needs = null;																// array to store the parsed data from the input string
+			string[] tagParts = null;																// array to store the parsed data from the input string
 			int iPos = -1;																		// string position
 			int iTagCount = 0;																	// number of tags found in data
 			int iParseCount = 0;																// parse count (separate from tag count)
@@ -102,9 +102,9 @@ namespace nsVeldeRel
 					if(linedata[iRow].StartsWith("Tag"))										// and the row is a tag data line... (Tag:<>,Disc:<>,Last:<>,Count:<>,Ant:<>)
 					{
 						aTagList[iParseCount] = new TagInfo();									// create a new TagInfo
-						needs = linedata[iRow].Split(',');										// split the line at commas
+						tagParts = linedata[iRow].Split(',');										// split the line at commas
 
-						foreach(string j in needs)												//  ... "tag parts" such as "Tag:", "Disc:", "Last:", etc.
+						foreach(string j in tagParts)												//  ... "tag parts" such as "Tag:", "Disc:", "Last:", etc.
 						{
 							// A part is split at its first colon, so the value may itself contain
 							// colons. For example, "Disc:2008/01/01 10:20:30" gives key "Disc" and
@@ -174,7 +174,7 @@ namespace nsVeldeRel
 								#endregion
 
 							} // end if (iPos > 0)
-						} // end foreach(string j in needs)
+						} // end foreach(string j in tagParts)
 						// Every "Tag" row yields one entry, even if none of its parts matched a
 						// known key. The return value therefore equals the first-pass count.
 						iParseCount++;											// we have found another tag
@@ -584,14 +584,14 @@ namespace nsVeldeRel
 										if(n3.NodeType == System.Xml.XmlNodeType.Element &&
 											n3.HasChildNodes)
 										{
-											System.Xml.XmlNode cRoute = n3.FirstChild;
+											System.Xml.XmlNode child = n3.FirstChild;
 											oTI = new TagInfo();
-											while(cRoute != null)
+											while(child != null)
 											{
-												if(cRoute.NodeType == System.Xml.XmlNodeType.Element)
+												if(child.NodeType == System.Xml.XmlNodeType.Element)
 												{
-													string key = cRoute.Name;
-													System.Xml.XmlNode textNode = cRoute.FirstChild;
+													string key = child.Name;
+													System.Xml.XmlNode textNode = child.FirstChild;
 													// As in ParseXMLTagList, an empty child element has
 													// no first child and is skipped.
 													if(textNode != null && textNode.NodeType == System.Xml.XmlNodeType.Text)
@@ -630,8 +630,8 @@ namespace nsVeldeRel
 														}
 													}
 												}
-												cRoute = cRoute.NextSibling;
-											} // end while(cRoute != null)
+												child = child.NextSibling;
+											} // end while(child != null)
 											oTags.Add(oTI);							// add the new TagInfo object to the arraylist
 											oTI = null;
 										} // end if(cNode.NodeType == XMLNode.ELEMENT_NODE)
@@ -671,8 +671,8 @@ namespace nsVeldeRel
 			Hashtable reader_state = new Hashtable();								// will be returned
 			// Rows are split on CRLF only, the same as in the tag parsers.
 			string sNormalized = sSettings.Replace("\r\n", "\0");					// normalize data to null delimited rows
-			string[] aXY = sNormalized.Split(Convert.ToChar(0));					// ... by row
-			foreach(string sLine in aXY)
+			string[] aRows = sNormalized.Split(Convert.ToChar(0));					// ... by row
+			foreach(string sLine in aRows)
 				if(sLine.Length > 0 && !sLine.StartsWith("*") && sLine.IndexOf("Error") == -1)	// ignore remarks and library errors
 				{
 					// The split is at the first '='. For example, "A=B=C" gives key "A" and value
@@ -710,17 +710,17 @@ namespace nsVeldeRel
 
 			if(node.HasChildNodes)
 			{
-				System.Xml.XmlNode cRoute = node.FirstChild;
+				System.Xml.XmlNode cNode = node.FirstChild;
 				oRI = new ReaderInfo();
-				for(; cRoute != null; cRoute = cRoute.NextSibling )			// get the info
+				for(; cNode != null; cNode = cNode.NextSibling )			// get the info
 				{
-					if(cRoute.NodeType == System.Xml.XmlNodeType.Element)
+					if(cNode.NodeType == System.Xml.XmlNodeType.Element)
 					{
-						key = cRoute.Name;
+						key = cNode.Name;
 						val = "";
-						if(cRoute.HasChildNodes)
+						if(cNode.HasChildNodes)
 						{
-							System.Xml.XmlNode node1 = cRoute.FirstChild;
+							System.Xml.XmlNode node1 = cNode.FirstChild;
 							if(node1.NodeType == System.Xml.XmlNodeType.Text)
 							{
 								val = node1.Value;

@@ -259,11 +259,11 @@ namespace nsVeldeRel
          // to this command's reply.
          mbInSendReceive = true;
 
-         string strResponse = (strToSend);
+         string strCommand = strToSend;
 
          if (!strToSend.EndsWith("\r\n"))
          {
-            strResponse += ("\r\n");
+            strCommand += "\r\n";
          }
          string strReceived = "";
          string sOut = "";
@@ -274,10 +274,10 @@ namespace nsVeldeRel
             {
                // A leading char 1 tells the reader to answer without its prompt; callers that want
                // the prompt pass bPrompt = true.
-               strResponse = ((char)1) + strResponse;
+               strCommand = ((char)1) + strCommand;
             }
 
-            strReceived = commandResponse(strResponse);
+            strReceived = commandResponse(strCommand);
 
             // Is it a bye? 
             // i don't think we want to check for Exit here, a case
@@ -308,14 +308,14 @@ namespace nsVeldeRel
                      commandResponse((Char)0 + "Set AutoMode = Off\r\n");
                      // Error 27 is retried only when ForceUpdates is on: auto mode is switched off
                      // around one resend of the same command and then switched back on.
-                     strReceived = commandResponse(strResponse);
+                     strReceived = commandResponse(strCommand);
                      commandResponse((Char)0 + "Set AutoMode = On\r\n");
                      sOut = formatResponse(strReceived);
                   }
                   // user wants to do something for which we must return a simple string
                   // or which will perturb the reader causing us to lose track of reader state
-                  else if (strResponse.ToUpper().IndexOf("REBOOT") >= 0 || 
-                     strResponse.ToUpper().IndexOf("FACTORYSETTINGS") >= 0 ||
+                  else if (strCommand.ToUpper().IndexOf("REBOOT") >= 0 || 
+                     strCommand.ToUpper().IndexOf("FACTORYSETTINGS") >= 0 ||
                      ((strToSend.ToUpper().Trim() == "INFO" || strToSend.ToUpper().Trim() == "I"
                      || strToSend.ToUpper().Trim() == "INFORMATION") && strReceived.ToUpper().IndexOf("AUTOMODE") >= 0))
                   {
@@ -350,10 +350,10 @@ namespace nsVeldeRel
          {
             // Any command with "=" (a Set), a reboot, an auto mode reset or a factory reset may
             // change reader state, so one refresh request is queued for the timer.
-            if ((strResponse.IndexOf("=") >= 0) ||
-            (strResponse.ToUpper().IndexOf("REBOOT") >= 0) ||
-            (strResponse.ToUpper().IndexOf("AUTOMODERESET") >= 0) ||
-            (strResponse.ToUpper().IndexOf("FACTORYSETTINGS") >= 0))
+            if ((strCommand.IndexOf("=") >= 0) ||
+            (strCommand.ToUpper().IndexOf("REBOOT") >= 0) ||
+            (strCommand.ToUpper().IndexOf("AUTOMODERESET") >= 0) ||
+            (strCommand.ToUpper().IndexOf("FACTORYSETTINGS") >= 0))
             {
                lock (mQUpdateFlags.SyncRoot)
                {
@@ -975,7 +975,7 @@ namespace nsVeldeRel
       /// <returns>A string containing the result of the command.</returns>
       public string FactorySettings()
       {
-         int tt = ComTimeOutInterval;
+         int savedTimeout = ComTimeOutInterval;
          // Factory reset can take far longer than a normal reply, so the timeout is raised to
          // 20000 ms for this call and then restored.
          ComTimeOutInterval = 20000;
@@ -987,7 +987,7 @@ namespace nsVeldeRel
          finally
          {
             // Restored also when SendReceive throws.
-            ComTimeOutInterval = tt;
+            ComTimeOutInterval = savedTimeout;
          }
          return sres;
       }
