@@ -220,8 +220,7 @@ namespace nsVeldeRel
                             sResponse = sResponse.Replace("\r\n" + Convert.ToChar(0), "").Trim();
                         }
 
-                        string s1 = sResponse.Replace("\0", "");
-                        sResponse = s1;
+                        sResponse = sResponse.Replace("\0", "");
                     }
                 }
             }
@@ -243,7 +242,7 @@ namespace nsVeldeRel
             mSS = new SerialStream();
             // Listeners are fed from this timer every miUpdateInterval ms (100 by default), not
             // from the reader thread.
-            mTimer = new System.Timers.Timer((double)miUpdateInterval);
+            mTimer = new System.Timers.Timer(miUpdateInterval);
             mTimer.Elapsed += new ElapsedEventHandler(mTimer_Elapsed);
             mTimer.AutoReset = true;
             mTimer.Start();
@@ -484,7 +483,7 @@ namespace nsVeldeRel
                         // replies such as reboot output are kept whole.
                         if (miCnt > maBytes.Length - 1)
                         {
-                            maBytes = reDim(maBytes, miCnt * 2);
+                            maBytes = AlienUtils.redim(maBytes, miCnt * 2);
                         }
 
                         if (cData == 10 || cData == 0x00)
@@ -499,13 +498,6 @@ namespace nsVeldeRel
                 //We do nothing with exception.
                 mSR = null;
             }
-        }
-
-        private static byte[] reDim(byte[] orig, int newsize)
-        {
-            byte[] newArr = new byte[newsize];
-            orig.CopyTo(newArr, 0);
-            return newArr;
         }
 
         private void WriteLineThread()
@@ -563,8 +555,6 @@ namespace nsVeldeRel
                 GetSynchMessage();//to clean up message in synch mode
                 Purge();
 
-                Byte[] bytesOfString = Encoding.ASCII.GetBytes(strToSend);
-
                 DateTime endTime, startTime;
                 startTime = DateTime.Now;
                 string sResponse = "";
@@ -606,7 +596,7 @@ namespace nsVeldeRel
                 }
             }
 
-            return messageToReturn.ToString();
+            return messageToReturn;
         }
 
         private void ManageResponse()

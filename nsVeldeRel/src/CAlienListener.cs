@@ -356,9 +356,8 @@ namespace nsVeldeRel
 			//start a background thread
 			ThreadStart ts = new ThreadStart(runListener);
 			mThreadObj = new Thread(ts);
-			Thread threadObj = mThreadObj;
-			threadObj.Name = "Alien TCP Server Thread";
-			threadObj.IsBackground = true;
+			mThreadObj.Name = "Alien TCP Server Thread";
+			mThreadObj.IsBackground = true;
 			mbEndLoop = false;
 			//bind a endpoint and start listening
 			mSock.Bind(localEP);
@@ -366,7 +365,7 @@ namespace nsVeldeRel
 			mbIsListening = true;
 
 			//start the thread
-			threadObj.Start();
+			mThreadObj.Start();
 			Thread.Sleep(10); //give it a break
 			//call delegate
 			if ( OnListeningStarted != null)
@@ -517,7 +516,7 @@ namespace nsVeldeRel
 
 		private string getGUID()
 		{
-			return System.Guid.NewGuid().ToString();;
+			return System.Guid.NewGuid().ToString();
 		}
 
 		private void acceptConnection(StateObject cn)
@@ -544,7 +543,7 @@ namespace nsVeldeRel
 					this.OnConnectionEstablished(id);
 
 				//fire up an asyncronous receive
-				cn.workSocket.BeginReceive(cn.buffer, 0, 32767,
+				cn.workSocket.BeginReceive(cn.buffer, 0, StateObject.BUFFER_SIZE,
 										SocketFlags.None, new AsyncCallback(this.receiveCallback), cn);
 			}
 			catch(Exception e)
@@ -582,7 +581,7 @@ namespace nsVeldeRel
 						state.lastConnectionTime = System.DateTime.Now;
 						lock (mhtConnections.SyncRoot)
 							mhtConnections[id] = state;
-						socket.BeginReceive(state.buffer, 0, 32767,
+						socket.BeginReceive(state.buffer, 0, StateObject.BUFFER_SIZE,
 											  SocketFlags.None, new AsyncCallback(this.receiveCallback), state);
 					}
 				}

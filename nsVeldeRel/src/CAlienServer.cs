@@ -242,7 +242,7 @@ namespace nsVeldeRel
 		{
 			NotifyInfo NI;
 			int iRetVal = AlienUtils.ParseNotification(sNotification, out NI);
-			oNotifyInfo = (INotifyInfo) NI;
+			oNotifyInfo = NI;
 			return iRetVal;
 		}
 

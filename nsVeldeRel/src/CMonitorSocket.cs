@@ -3,7 +3,6 @@ using System.Text;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading;
-using System.Runtime.InteropServices;	// for external error codes
 
 namespace nsVeldeRel
 {
@@ -139,7 +138,7 @@ namespace nsVeldeRel
 		{
 			// create an end point. You need to specifiy an end point, but since UDP doesn't
 			// use a connection, you can receive a message from any host
-			EndPoint rEndPoint = new IPEndPoint(IPAddress.Any, Convert.ToInt16(3980));
+			EndPoint rEndPoint = new IPEndPoint(IPAddress.Any, 3980);
 			int iRecv = 0;
 			int iBuffSize = 2048;
 			byte[] rRecvBytes=null;
@@ -154,7 +153,7 @@ namespace nsVeldeRel
 				}
 				catch(System.Net.Sockets.SocketException sockEx)
 				{
-					if (((ExternalException)sockEx).ErrorCode == 10054)
+					if (sockEx.ErrorCode == (int)SocketError.ConnectionReset)
 					{
 						// 10054 is connection reset, which a UDP socket can report after an
 						// earlier send was refused; the loop keeps listening.
@@ -162,7 +161,7 @@ namespace nsVeldeRel
 					}
 					else
 					{
-						if (((ExternalException)sockEx).ErrorCode == 10040)
+						if (sockEx.ErrorCode == (int)SocketError.MessageSize)
 						{
 							// 10040 means the datagram was larger than the buffer. The buffer
 							// grows by 10 bytes on each failure, so a large datagram takes many

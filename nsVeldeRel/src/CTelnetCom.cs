@@ -266,7 +266,7 @@ namespace nsVeldeRel
 				// BeginConnect with a wait handle gives a 5000 ms connect limit, which is separate
 				// from Timeout (default 4000 ms), since a blocking Connect has no timeout of its
 				// own.
-				IAsyncResult ar = mSock.BeginConnect(rEndPoint, (AsyncCallback)null, null);
+				IAsyncResult ar = mSock.BeginConnect(rEndPoint, null, null);
 				if (!ar.AsyncWaitHandle.WaitOne(5000, false))
 				{
 					// timeout connecting to the reader
@@ -370,7 +370,7 @@ namespace nsVeldeRel
 					if (mbConnected)
 					{
 						// send control A and quit
-						Send(Convert.ToChar((short)1) + "Q\r\n");
+						Send(Convert.ToChar(1) + "Q\r\n");
 					}
 					mSock.Shutdown(System.Net.Sockets.SocketShutdown.Both);
 				}
@@ -428,7 +428,7 @@ namespace nsVeldeRel
 					if (mbConnected)
 					{
 						// send control A
-						Send(Convert.ToChar((short)1) + "Q\r\n");
+						Send(Convert.ToChar(1) + "Q\r\n");
 					}
 				}
 				// Unlike Close(), this stops the worker thread before shutting down the
@@ -550,7 +550,7 @@ namespace nsVeldeRel
 					// A reply is complete when it ends in a NUL (char 0). Each pass waits about 20
 					// ms (10 ms here plus 10 ms in CleanBuffer), so the default 4000 ms Timeout
 					// allows roughly 200 polls.
-					if (stemp.EndsWith(Convert.ToChar((short)0).ToString()))
+					if (stemp.EndsWith(Convert.ToChar(0).ToString()))
 					{
 						break;
 					}
@@ -561,7 +561,7 @@ namespace nsVeldeRel
 				while (ts1.TotalMilliseconds < mTimeoutInterval);
 				// A reply that has not ended in NUL by the timeout is treated as lost, even when
 				// part of it has arrived.
-				if (!stemp.EndsWith(Convert.ToChar((short)0).ToString()))
+				if (!stemp.EndsWith(Convert.ToChar(0).ToString()))
 				{
 					// timeout...
 					throw(new Exception("Request timeout"));
@@ -619,7 +619,7 @@ namespace nsVeldeRel
 				{
 					// The Control-A prefix makes the command return a bare value rather than a
 					// full prompt-style reply.
-					stemp = Convert.ToChar((short)1).ToString() + stemp;
+					stemp = Convert.ToChar(1).ToString() + stemp;
 				} // end braces
 				string sbuff;
 				sbuff = TransactSync(stemp);
@@ -646,25 +646,21 @@ namespace nsVeldeRel
 						if (bPrompt == false)
 						{
 							string[] sarray;
-							string s2;
-							char[] arr = new char[1];
-							arr[0] = '=';
-							sarray = sbuff.Split(arr);
+							sarray = sbuff.Split('=');
 							// Only a reply with exactly one '=' is split; for example "ReaderName
 							// = Dock1\r\n\0" gives "Dock1". A reply with several '=' is returned
 							// whole, minus the terminator.
 							if (sarray.GetUpperBound(0) == 1)
 							{
-								sres = sarray[1].Replace("\r\n" + Convert.ToChar((short)0), "").Trim();
+								sres = sarray[1].Replace("\r\n" + Convert.ToChar(0), "").Trim();
 							}
 							else
 							{
-								sres = sbuff.Replace("\r\n" + Convert.ToChar((short)0), "").Trim();
+								sres = sbuff.Replace("\r\n" + Convert.ToChar(0), "").Trim();
 							}
 							// Strips NULs that are left when the terminator was not preceded by
 							// CRLF.
-							s2 = sres.Replace("\0", "");
-							sres = s2;
+							sres = sres.Replace("\0", "");
 						} 
 						else
 						{

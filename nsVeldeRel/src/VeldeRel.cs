@@ -84,9 +84,7 @@ namespace nsVeldeRel
                 if(m_ThreadObj == null)
                     return true;
 
-                bool b = false;
-                b = mb_EndLoop;
-                return b;
+                return mb_EndLoop;
             }
             set
             {
@@ -208,7 +206,7 @@ namespace nsVeldeRel
             m_ThreadObj = null;
             m_EndLoopMutex = new Mutex();
             // UpdateInterval sets this timer's interval again when it changes.
-            mTimer = new System.Timers.Timer((double)miUpdateInterval);
+            mTimer = new System.Timers.Timer(miUpdateInterval);
             mTimer.Elapsed += new ElapsedEventHandler(mTimer_Elapsed);
             mTimer.AutoReset = true;
             // The timer starts in the constructor, before Run is called, so delivery ticks happen
@@ -632,8 +630,7 @@ namespace nsVeldeRel
                         if (k.msId == key.msId)
                         {
                             // join antennas!
-                            TimeSpan ts = new TimeSpan();
-                            ts = dt.Subtract(k.mDateTime);
+                            TimeSpan ts = dt.Subtract(k.mDateTime);
 
                             // The time is measured from the first stored sighting, since mDateTime
                             // is never updated. With a 1000 ms window, reads at 0, 600 and 1100 ms
@@ -666,8 +663,7 @@ namespace nsVeldeRel
                         if (k.msId == key.msId && k.miAntenna == key.miAntenna)
                         {
                             // Join antennas if not max
-                            TimeSpan ts = new TimeSpan();
-                            ts = dt.Subtract(k.mDateTime);
+                            TimeSpan ts = dt.Subtract(k.mDateTime);
                             if (ts.TotalMilliseconds > miDuplicateEliminationTime)
                             {
                                 bAddTag = true;

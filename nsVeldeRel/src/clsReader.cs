@@ -1651,7 +1651,7 @@ namespace nsVeldeRel
                // tick.
                if (mQUpdateFlags.Count > 0)
                {
-                  Hashtable hStateHash = new Hashtable();
+                  Hashtable hStateHash;
 
                   // A user command in progress defers the refresh to a later tick rather than
                   // waiting.

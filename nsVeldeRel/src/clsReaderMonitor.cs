@@ -174,7 +174,7 @@ namespace nsVeldeRel
 						{
 							if(obj != null)
 							{
-								aReaderList[i] = (ReaderInfo)obj;
+								aReaderList[i] = obj;
 								i++;
 							}
 						}
