@@ -110,7 +110,7 @@ Public Class Sequence
 
                         If InStr(arrFilters(i), "Duplicate") > 0 Then
                             ' True only when this is the last filter in the chain.
-                            pass = dbFilters.DuplicateFilterProcess(strSourceTable, IIf(i = arrFilters.Count - 1, True, False))
+                            pass = dbFilters.DuplicateFilterProcess(strSourceTable, i = arrFilters.Count - 1)
                             ' Each filter reads the previous filter's output table, so the XML child
                             ' order sets the chain order.
                             strSourceTable = "dtDuplicateTable"
@@ -119,7 +119,7 @@ Public Class Sequence
                                 Exit For
                             End If
                         ElseIf InStr(arrFilters(i), "Mask") > 0 Then
-                            pass = dbFilters.MaskFilterProcess(strSourceTable, IIf(i = arrFilters.Count - 1, True, False))
+                            pass = dbFilters.MaskFilterProcess(strSourceTable, i = arrFilters.Count - 1)
                             strSourceTable = "dtMaskTable"
 
                             If pass = False Then
@@ -128,7 +128,7 @@ Public Class Sequence
                         ElseIf InStr(arrFilters(i), "Delta") > 0 Then
 
                         ElseIf InStr(arrFilters(i), "Smoothen") > 0 Then
-                            pass = dbFilters.SmoothenFilterProcess(strSourceTable, "dtSmoothenTable", IIf(i = arrFilters.Count - 1, True, False))
+                            pass = dbFilters.SmoothenFilterProcess(strSourceTable, "dtSmoothenTable", i = arrFilters.Count - 1)
                             strSourceTable = "dtSmoothenTable"
 
                             If pass = False Then
@@ -148,7 +148,6 @@ Public Class Sequence
 
     Public Sub StartThread(ByVal drReaderEvents() As DataRow)
         Dim drReaderEvent As DataRow
-        Dim intIndex As Integer = 0
 
         For Each drReaderEvent In drReaderEvents
             Console.WriteLine("Sequence start thread : " & drReaderEvent(0) & " " & drReaderEvent(1))
@@ -159,8 +158,6 @@ Public Class Sequence
             SyncLock dsSequence
                 dtPreProcess.Rows.Add(New Object() {drReaderEvent(0), drReaderEvent(1), drReaderEvent(2), drReaderEvent(3)})
             End SyncLock
-
-            intIndex += 1
         Next
 
     End Sub
