@@ -39,7 +39,7 @@ Public Class Readers
                 With file
                     '' Use indentation to improve readability
                     .Indentation = 4
-                    .IndentChar = CType(" ", Char)
+                    .IndentChar = " "c
                     .Formatting = Formatting.Indented
                     '' Begin the document, add root element...
                     .WriteStartDocument()

@@ -76,7 +76,7 @@ Namespace SELRALIO
                     Dim xDoc As XmlDocument = New XmlDocument
                     Dim xList As XmlNodeList
                     Dim xNode As XmlNode
-                    Dim newCheeseFragment As XmlDocumentFragment
+                    Dim newDataFragment As XmlDocumentFragment
 
                     xDoc.Load(RawLogFilePath & "\SELRALIO_RawLog.xml")
                     xList = xDoc.GetElementsByTagName("RawDataLog")
@@ -85,16 +85,16 @@ Namespace SELRALIO
                     xNode = xList.Item(0)
 
                     'create the data fragment
-                    newCheeseFragment = xDoc.CreateDocumentFragment()
+                    newDataFragment = xDoc.CreateDocumentFragment()
                     'assign data to the fragment
 
-                    newCheeseFragment.InnerXml = "<Data><ReaderID>" + System.Security.SecurityElement.Escape(strReaderID) + "</ReaderID><EventData>" _
+                    newDataFragment.InnerXml = "<Data><ReaderID>" + System.Security.SecurityElement.Escape(strReaderID) + "</ReaderID><EventData>" _
                     + System.Security.SecurityElement.Escape(strEventData) + "</EventData><Timestamp>" + System.Security.SecurityElement.Escape(strTimestamp) + "</Timestamp></Data>"
 
                     ' The values are escaped before InnerXml parses the joined strings, so they are
                     ' stored as text whatever characters they hold.
-                    xNode.AppendChild(newCheeseFragment)
-                    newCheeseFragment = Nothing
+                    xNode.AppendChild(newDataFragment)
+                    newDataFragment = Nothing
 
                     xDoc.Save(RawLogFilePath & "\SELRALIO_RawLog.xml")
 
