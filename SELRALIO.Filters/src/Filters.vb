@@ -81,14 +81,12 @@ Public Class Filters
     End Sub
 
     Public Sub AddDataEvents(ByVal drEvents() As DataRow)
-        Dim i As Integer
         Dim drEventRow As DataRow
 
         For Each drEventRow In drEvents
             Console.WriteLine("Filters Adddataevents : " & drEventRow(0) & " " & drEventRow(1))
             dtTempTable.NewRow()
             dtTempTable.Rows.Add(New [Object]() {drEventRow(0), drEventRow(1), drEventRow(2), drEventRow(3)})
-            i += 1
         Next
 
     End Sub
@@ -168,8 +166,7 @@ Public Class Filters
 
                     If bolFinal = True Then
                         Dim dsTemp As New DataSet
-                        Dim dtTempDup As New DataTable("dtTempDup")
-                        dtTempDup = dtDuplicateTable.Copy
+                        Dim dtTempDup As DataTable = dtDuplicateTable.Copy
                         dsTemp.Tables.Add(dtTempDup)
                         WriteXMLData(dtTempDup)
                         dtDuplicateTable.Clear()
@@ -273,8 +270,7 @@ Public Class Filters
 
         If bolFinal = True Then
             Dim dsTemp As New DataSet
-            Dim dtTempMask As New DataTable("dtTempMask")
-            dtTempMask = dsFilters.Tables("dtMaskTable").Copy
+            Dim dtTempMask As DataTable = dsFilters.Tables("dtMaskTable").Copy
             dsTemp.Tables.Add(dtTempMask)
             WriteXMLData(dtTempMask)
             dsFilters.Tables("dtMaskTable").Clear()
@@ -403,7 +399,7 @@ Public Class Filters
                     Dim objXmlWriter As New System.Xml.XmlTextWriter(strFilePath & "\SELRALIO_FilterLog.xml", Nothing)
                     With objXmlWriter
                         .Indentation = 4
-                        .IndentChar = ChrW(32)
+                        .IndentChar = " "c
                         .Formatting = System.Xml.Formatting.Indented
                         .WriteStartDocument()
                         .WriteStartElement("FilteredLog")
@@ -423,20 +419,20 @@ Public Class Filters
                     Dim objXmlDoc As New System.Xml.XmlDocument
                     Dim objXmlNodeL As System.Xml.XmlNodeList
                     Dim objXmlNode As System.Xml.XmlNode
-                    Dim FrgList As System.Xml.XmlDocumentFragment
+                    Dim xmlFragment As System.Xml.XmlDocumentFragment
                     objXmlDoc.Load(strFilePath & "\SELRALIO_FilterLog.xml")
                     objXmlNodeL = objXmlDoc.GetElementsByTagName("FilteredLog")
                     objXmlNode = objXmlNodeL.Item(0)
-                    FrgList = objXmlDoc.CreateDocumentFragment()
+                    xmlFragment = objXmlDoc.CreateDocumentFragment()
                     ' The values are escaped, so they are stored as text whatever characters they hold.
-                    FrgList.InnerXml = _
+                    xmlFragment.InnerXml = _
                     "<Data><ReaderID>" & System.Security.SecurityElement.Escape(strReaderId) & _
                     "</ReaderID><EventData>" & System.Security.SecurityElement.Escape(strEventData) & _
                     "</EventData><Status>" & strStatus & _
                     "</Status><Timestamp>" & Format(Now, objFormat) & _
                     "</Timestamp><Antenna>" & System.Security.SecurityElement.Escape(strAntenna) & "</Antenna></Data>"
-                    objXmlNode.AppendChild(FrgList)
-                    FrgList = Nothing
+                    objXmlNode.AppendChild(xmlFragment)
+                    xmlFragment = Nothing
                     objXmlDoc.Save(strFilePath & "\SELRALIO_FilterLog.xml")
                     objXmlNode = Nothing
                     objXmlNodeL = Nothing
@@ -455,7 +451,6 @@ Public Class Filters
 
     Public Sub TCPIpSend(ByVal ReaderId As String, ByVal TagData As String, ByVal tagTimeStamp As String, ByVal AntennaNo As String, Optional ByVal strStatus As String = "")
         Dim PodID As String
-        Dim BoolInt As Integer
         Try
             ' Each read starts from the defaults, so one tag's item or location is never taken
             ' for the next.
@@ -503,7 +498,7 @@ Public Class Filters
                         TagExpDet = "net send " & dr.Item(1) & " RFID Alert Message" & vbCrLf & "Deactivated" & " " & ItemDesc & " ( " & TagData & " ) " & " tracked at Location" & " " & LocName
                     End If
 
-                    BoolInt = Shell(TagExpDet)
+                    Shell(TagExpDet)
                     TagExpDet = ""
                 Next
             End If
