@@ -21,9 +21,7 @@ Public Class TCPServer
     Const portNumber As Integer = 100
 
     Private Sub TCPServer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' The interval reuses the port constant, so changing the port also changes the 100 ms poll
-        ' rate.
-        Timer1.Interval = portNumber
+        Timer1.Interval = 100
         Timer1.Start()
         'set up TCP listener
         tcpListener = New TcpListener(portNumber)
