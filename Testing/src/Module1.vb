@@ -21,9 +21,9 @@ Module Module1
     Public Sub OpenConfig(ByVal sender As System.Object, ByVal e As System.EventArgs)
         ' Each Config click builds a new instance, and the tray menu waits until it closes; it is
         ' disposed then.
-        Dim f2 As New Form2
-        f2.ShowDialog()
-        f2.Dispose()
+        Dim dialog As New ConfigForm
+        dialog.ShowDialog()
+        dialog.Dispose()
     End Sub
     Private Sub EndApp(ByVal sender As System.Object, ByVal e As System.EventArgs)
         ' Hide the icon first so it does not linger in the tray after exit.

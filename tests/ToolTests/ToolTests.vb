@@ -93,7 +93,7 @@ Public Class ToolTests
         If Not File.Exists(Path.Combine(Application.StartupPath, "gears.ico")) Then
             File.Copy(Path.Combine(Bin, "gears.ico"), Path.Combine(Application.StartupPath, "gears.ico"))
         End If
-        Dim main As Reflection.MethodInfo = GetType(Testing.Form2).Assembly.GetType("Testing.Module1").GetMethod("Main")
+        Dim main As Reflection.MethodInfo = GetType(Testing.ConfigForm).Assembly.GetType("Testing.Module1").GetMethod("Main")
         Dim invoker As Control = Nothing
         Dim ready As New ManualResetEvent(False)
         ' The module's tray icon is a window of the thread that first touches the module: the UI thread.
@@ -107,11 +107,11 @@ Public Class ToolTests
         Assert.True(ready.WaitOne(10000))
         Dim tray As NotifyIcon = CType(main.DeclaringType.GetField("systray", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), NotifyIcon)
         Assert.True(WaitUntil(Function() tray.Visible))
-        ' The click returns once Form2's modal loop has ended: Exit taken inside that loop ends only it.
+        ' The click returns once ConfigForm's modal loop has ended: Exit taken inside that loop ends only it.
         Dim config As IAsyncResult = invoker.BeginInvoke(New Action(Sub() tray.ContextMenu.MenuItems(0).PerformClick()))
-        Assert.True(WaitUntil(Function() Application.OpenForms.OfType(Of Testing.Form2).Any()))
-        Dim form2 As Form = Application.OpenForms.OfType(Of Testing.Form2).First()
-        form2.BeginInvoke(New Action(Sub() form2.Close()))
+        Assert.True(WaitUntil(Function() Application.OpenForms.OfType(Of Testing.ConfigForm).Any()))
+        Dim dialog As Form = Application.OpenForms.OfType(Of Testing.ConfigForm).First()
+        dialog.BeginInvoke(New Action(Sub() dialog.Close()))
         Assert.True(config.AsyncWaitHandle.WaitOne(10000))
         invoker.BeginInvoke(New Action(Sub() tray.ContextMenu.MenuItems(1).PerformClick()))
         Assert.True(ui.WaitOne(10000))

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Settings window opened modally from the tray menu's Config item.
 ''' </summary>
-Public Class Form2
+Public Class ConfigForm
 
     Public Sub New()
         MyBase.New()
