@@ -188,15 +188,10 @@ Public Class Base
 
                 End If
             Next
-            ' Only enabled readers fill SELRALIOReaders, so PollRIED and Shutdown walk that many.
+            ' Only enabled readers fill SELRALIOReaders, so PollEvents and Shutdown walk that many.
             intReaderCount = index
 
-            Dim logHandle() As Integer
-
-            ReDim logHandle(0)
-            logHandle(0) = intLogHandle
-
-            FileClose(logHandle)
+            FileClose(intLogHandle)
             ' *********************************************************************************
             ' SET UP A THREAD TO POLL THE DATASET CACHE, THE PURPOSE OF THIS THREAD IS TO REMOVE
             ' DATA FROM THE CACHE AND PLACE IT TO THE READER THREAD.  THIS IS NEEDED BECAUSE THE
@@ -207,7 +202,7 @@ Public Class Base
             ' IF NO DATA, IT ISSUES THREAD.SLEEP
             ' *********************************************************************************
 
-            readerThread = New Thread(AddressOf PollRIED)
+            readerThread = New Thread(AddressOf PollEvents)
             readerThread.Name = "Main"
             readerThread.Start()
 
@@ -227,7 +222,7 @@ Public Class Base
     ''' ReaderID column. Rows are passed to the filter sequence first and only then removed from the
     ''' cache.
     ''' </summary>
-    Public Sub PollRIED()
+    Public Sub PollEvents()
         Dim drFound As DataRow
         Dim drFiltered() As DataRow
         Dim i As Integer
@@ -236,7 +231,7 @@ Public Class Base
 
             ' Runs until an exception occurs. Shutdown's Abort arrives here as a
             ' ThreadAbortException and is printed.
-            Do While 1 <> 0
+            Do While True
                 For i = 0 To intReaderCount - 1
                     SyncLock dsEvents
 
@@ -303,7 +298,7 @@ Public Class Base
         Dim tempDateCulture As CultureInfo
         Dim tempDateFormat As DateTimeFormatInfo
         Dim tempDateFormatCode As Object
-        Dim umDFormat As String
+        Dim strTimestamp As String
         Try
             ' Spaces are removed anywhere in the tag, so "1234 ABCD" becomes "1234ABCD".
             TagData = TagData.Trim.Replace(" ", "")
@@ -312,7 +307,7 @@ Public Class Base
             tempDateCulture = New CultureInfo(CultureInfo.CurrentCulture.LCID)
             tempDateFormat = tempDateCulture.DateTimeFormat
             tempDateFormatCode = tempDateFormat.ShortDatePattern + " HH:mm:ss"
-            umDFormat = Format(Now, CStr(tempDateFormatCode))
+            strTimestamp = Format(Now, CStr(tempDateFormatCode))
 
 
             ' A read with an empty IP or tag is neither cached nor logged.
@@ -320,12 +315,12 @@ Public Class Base
                 Console.WriteLine("ParseTCPData IPAddress : " & IPAddress & " " & TagData)
 
                 SyncLock dsEvents
-                    dsEvents.Tables("dtEvents").Rows.Add(New Object() {IPAddress, TagData, umDFormat, AntennaNo})
+                    dsEvents.Tables("dtEvents").Rows.Add(New Object() {IPAddress, TagData, strTimestamp, AntennaNo})
                 End SyncLock
 
                 ' The raw log entry is written for every read as it arrives, before any filtering.
-                DataLogger("RAW", IPAddress, TagData, umDFormat, AntennaNo)
-                WriteXML(IPAddress, TagData, umDFormat, AntennaNo)
+                DataLogger("RAW", IPAddress, TagData, strTimestamp, AntennaNo)
+                WriteXML(IPAddress, TagData, strTimestamp, AntennaNo)
 
             End If
         Catch ex As Exception
@@ -352,7 +347,7 @@ Public Class Base
 
                 With tr
                     .Indentation = 4
-                    .IndentChar = Chr(32)
+                    .IndentChar = " "c
                     .Formatting = Formatting.Indented
                     .WriteStartDocument()
 
@@ -460,7 +455,7 @@ Public Class Base
             Console.WriteLine("SELRALIO middleware shutdown")
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
 
         End Try
     End Sub
