@@ -26,10 +26,9 @@ namespace Host
                 // click.
                 this.InitializeSELRALIO();
             }
-            catch (System.Exception excep)
+            catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(excep);
-                System.Exception ex = excep;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("Startup_Load " + ex.Message);
                 ProjectData.ClearProjectError();
             }
@@ -52,10 +51,9 @@ namespace Host
                 this.mnuStart.Enabled = false;
                 this.mnuExit.Enabled = true;
             }
-            catch (System.Exception excep)
+            catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(excep);
-                System.Exception ex = excep;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("StartApp " + ex.Message);
                 ProjectData.ClearProjectError();
             }
@@ -77,16 +75,15 @@ namespace Host
                 this.systray.ContextMenu = this.mnu;
                 // The icon is cleared before loading, so if the .ico file is missing or unreadable
                 // the tray keeps no icon and the error goes to a message box.
-                this.systray.Icon = (System.Drawing.Icon)null;
+                this.systray.Icon = null;
                 // The icon path is relative to the executable's folder, not the working directory.
                 this.systray.Icon = new System.Drawing.Icon(Application.StartupPath + "\\gears.ico");
                 this.systray.Visible = true;
                 this.mnuStart.Enabled = false;
             }
-            catch (System.Exception excep)
+            catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(excep);
-                System.Exception ex = excep;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("InitializeSELRALIO " + ex.Message);
                 ProjectData.ClearProjectError();
             }
@@ -107,13 +104,12 @@ namespace Host
                 this.selralioRunning = true;
                 // The icon shown so far is let go before the next one is loaded.
                 if (this.systray.Icon != null) this.systray.Icon.Dispose();
-                this.systray.Icon = (System.Drawing.Icon)null;
+                this.systray.Icon = null;
                 this.systray.Icon = new System.Drawing.Icon(Application.StartupPath + "\\gears.ico");
             }
-            catch (System.Exception excep)
+            catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(excep);
-                System.Exception ex = excep;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("StartSELRALIO " + ex.Message);
                 ProjectData.ClearProjectError();
             }
@@ -133,10 +129,9 @@ namespace Host
                 this.mnuStart.Enabled = true;
                 this.mnuExit.Enabled = true;
             }
-            catch (System.Exception excep)
+            catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(excep);
-                System.Exception ex = excep;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("EndApp " + ex.Message);
                 ProjectData.ClearProjectError();
             }
@@ -158,10 +153,9 @@ namespace Host
                 // are handled.
                 Application.Exit();
             }
-            catch (System.Exception excep)
+            catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(excep);
-                System.Exception ex = excep;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("ExitApp " + ex.Message);
                 ProjectData.ClearProjectError();
             }
@@ -179,14 +173,13 @@ namespace Host
                     this.selralioRunning = false;
                 }
                 if (this.systray.Icon != null) this.systray.Icon.Dispose();
-                this.systray.Icon = (System.Drawing.Icon)null;
+                this.systray.Icon = null;
                 // A different icon marks the stopped state; gears.ico marks running.
                 this.systray.Icon = new System.Drawing.Icon(Application.StartupPath + "\\filters.ico");
             }
-            catch (System.Exception excep)
+            catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(excep);
-                System.Exception ex = excep;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("StopSELRALIO " + ex.Message);
                 ProjectData.ClearProjectError();
             }
